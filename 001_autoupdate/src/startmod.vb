@@ -169,11 +169,11 @@ Module startmod
 
                 If OverWrite = True Then
 
-                    ' The file name is the last segment after splitting on a backslash. For
-                    ' example, "C:\a\b.dll" gives "b.dll".
-                    If File.Exists(NewPath & "\" & _Files_(_Each_).ToString.Split(CChar("\"))(_Files_(_Each_).ToString.Split(CChar("\")).Length - 1)) Then
+                    ' The file name is the last segment after splitting on a backslash or a slash. For
+                    ' example, "C:\a\b.dll" or "/a/b.dll" gives "b.dll".
+                    If File.Exists(NewPath & "\" & _Files_(_Each_).ToString.Split(CChar("\"), "/")(_Files_(_Each_).ToString.Split(CChar("\"), "/").Length - 1)) Then
 
-                        File.Delete(NewPath & "\" & _Files_(_Each_).ToString.Split(CChar("\"))(_Files_(_Each_).ToString.Split(CChar("\")).Length - 1))
+                        File.Delete(NewPath & "\" & _Files_(_Each_).ToString.Split(CChar("\"), "/")(_Files_(_Each_).ToString.Split(CChar("\"), "/").Length - 1))
 
                     End If
 
@@ -181,7 +181,7 @@ Module startmod
 
                 ' With OverWrite False an existing target file makes File.Copy throw. That is
                 ' logged as an error and the loop goes on with the next file.
-                File.Copy(_Files_(_Each_).ToString, NewPath & "\" & _Files_(_Each_).ToString.Split(CChar("\"))(_Files_(_Each_).ToString.Split(CChar("\")).Length - 1))
+                File.Copy(_Files_(_Each_).ToString, NewPath & "\" & _Files_(_Each_).ToString.Split(CChar("\"), "/")(_Files_(_Each_).ToString.Split(CChar("\"), "/").Length - 1))
 
                 cnt += 1
 
@@ -203,7 +203,7 @@ Module startmod
                 ' source is not copied into itself. The match is an exact string comparison.
                 If _Folders_(_Each_) <> NewPath Then
 
-                    CopyFolder(_Folders_(_Each_), NewPath & "\" & _Folders_(_Each_).ToString.Split(CChar("\"))(_Folders_(_Each_).ToString.Split(CChar("\")).Length - 1), True)
+                    CopyFolder(_Folders_(_Each_), NewPath & "\" & _Folders_(_Each_).ToString.Split(CChar("\"), "/")(_Folders_(_Each_).ToString.Split(CChar("\"), "/").Length - 1), True)
 
                 End If
 

@@ -522,8 +522,11 @@ Public Class ADController
         searcher.PageSize = 9000
         searcher.SearchRoot = entry
 
-        searcher.Sort.PropertyName = "sn"
-        searcher.Sort.Direction = SortDirection.Ascending
+        Try
+            searcher.Sort.PropertyName = "sn"
+            searcher.Sort.Direction = SortDirection.Ascending
+        Catch ex As NotImplementedException
+        End Try
         'export users with homeMDB
         newerthen = DateSerial(newerthen.Year, newerthen.Month, newerthen.Day)
         Dim FileSearchTime As String = String.Format("{0:yyyyMMdd}000000.0Z", newerthen)
@@ -756,11 +759,11 @@ Public Class ADController
     End Sub
 
     ''' <summary>
-    ''' The path has no server part, so the directory client picks a controller. The constructor
+    ''' The path names the controller chosen in Init, if any, as the other binds do. The constructor
     ''' does not bind; the first property access or commit does. The caller owns the entry.
     ''' </summary>
     Public Function GetUserDirectoryEntry(ByVal userDistinguishedName As String) As DirectoryEntry
-        Dim userEntry As DirectoryEntry = New DirectoryEntry("LDAP://" + userDistinguishedName, _userName, _password, AuthenticationTypes.Secure)
+        Dim userEntry As DirectoryEntry = New DirectoryEntry("LDAP://" + IIf(Not String.IsNullOrEmpty(_adController), _adController + "/", "") + userDistinguishedName, _userName, _password, AuthenticationTypes.Secure)
         Return userEntry
     End Function
 
@@ -1386,10 +1389,10 @@ Public Class ADController
         userEntry.RefreshCache()
 
         If userEntry.Properties.Contains("altRecipient") Then
-            userEntry.Properties("altRecipient").Clear()
+            userEntry.Properties("altRecipient").Value = Nothing
         End If
         If userEntry.Properties.Contains("deliverAndRedirect") Then
-            userEntry.Properties("deliverAndRedirect").Clear()
+            userEntry.Properties("deliverAndRedirect").Value = Nothing
         End If
 
         If String.Empty <> forwardUser Then
@@ -1407,10 +1410,10 @@ Public Class ADController
         userEntry.RefreshCache()
 
         If userEntry.Properties.Contains("altRecipient") Then
-            userEntry.Properties("altRecipient").Clear()
+            userEntry.Properties("altRecipient").Value = Nothing
         End If
         If userEntry.Properties.Contains("deliverAndRedirect") Then
-            userEntry.Properties("deliverAndRedirect").Clear()
+            userEntry.Properties("deliverAndRedirect").Value = Nothing
         End If
 
         userEntry.CommitChanges()
@@ -1430,7 +1433,7 @@ Public Class ADController
         searcher.PageSize = 9000
         searcher.SearchRoot = entry
         TraceUtils.WriteLine("MB - GetGroupByName:" & groupName)
-        searcher.Filter = "(&(objectClass=group) (cn=" & EscapeLdapFilterValue(groupName) & "))"
+        searcher.Filter = "(&(objectClass=group)(cn=" & EscapeLdapFilterValue(groupName) & "))"
         searcher.SearchScope = DirectoryServices.SearchScope.Subtree
         Dim result As SearchResult = searcher.FindOne()
 
@@ -1646,8 +1649,11 @@ Public Class ADController
             searcher.PageSize = 9000
             searcher.SearchRoot = entry
 
-            searcher.Sort.PropertyName = "sn"
-            searcher.Sort.Direction = SortDirection.Ascending
+            Try
+                searcher.Sort.PropertyName = "sn"
+                searcher.Sort.Direction = SortDirection.Ascending
+            Catch ex As NotImplementedException
+            End Try
             'export users with homeMDB
             searcher.Filter = "(&(objectClass=user)(objectCategory=person)(homeMDB=*))"
 
@@ -1707,7 +1713,7 @@ Public Class ADController
             dsQuery = New DirectorySearcher
             dsQuery.PageSize = 9000
             dsQuery.SearchRoot = entry
-            dsQuery.Filter = "(&(objectClass=User) (sAMAccountName=" & EscapeLdapFilterValue(searchUserName) & "))"
+            dsQuery.Filter = "(&(objectClass=User)(sAMAccountName=" & EscapeLdapFilterValue(searchUserName) & "))"
             dsQuery.PropertiesToLoad.Add("MemberOf")
             Dim resultsQuery As SearchResult = dsQuery.FindOne()
             For i As Integer = 0 To resultsQuery.Properties("MemberOf").Count - 1
@@ -1763,7 +1769,7 @@ Public Class ADController
     ''' <summary>
     ''' Finds any object whose cn equals strGroup, not only groups. Returns the sAMAccountName of
     ''' each member that has one; members without it, such as contacts, are skipped. Each member is
-    ''' bound serverless with the process's own credentials.
+    ''' bound at the controller chosen in Init with the process's own credentials.
     ''' </summary>
     Public Function GetGroupMembers(ByVal strGroup As String) As List(Of String)
         Dim results As New List(Of String)
@@ -1785,7 +1791,7 @@ Public Class ADController
                 Dim rpcGroupProps As ResultPropertyCollection = deGroup.Properties
                 Dim member As String
                 For Each member In rpcGroupProps("member")
-                    dsLDAP = New DirectoryEntry("LDAP://" & member)
+                    dsLDAP = New DirectoryEntry("LDAP://" & IIf(Not String.IsNullOrEmpty(_adController), _adController + "/", "") & member)
                     Dim pcolUserProperties As PropertyCollection = dsLDAP.Properties
                     Dim valUserName As Object = pcolUserProperties("sAMAccountName").Value
                     If Not (Nothing Is valUserName) Then
@@ -1817,8 +1823,11 @@ Public Class ADController
             searcher.PageSize = 9000
             searcher.SearchRoot = entry
 
-            searcher.Sort.PropertyName = "sn"
-            searcher.Sort.Direction = SortDirection.Ascending
+            Try
+                searcher.Sort.PropertyName = "sn"
+                searcher.Sort.Direction = SortDirection.Ascending
+            Catch ex As NotImplementedException
+            End Try
             'export users with homeMDB
             searcher.Filter = "(&(objectClass=user)(objectCategory=person)(homeMDB=*))"
 
@@ -1906,9 +1915,12 @@ Public Class ADController
         Dim searcher As DirectorySearcher = New DirectorySearcher
         searcher.PageSize = 9000
         searcher.SearchRoot = entry
-        searcher.Sort.PropertyName = "sn"
-        searcher.Sort.Direction = DirectoryServices.SortDirection.Ascending
-        searcher.Filter = "(& (mailnickname=*) (| (&(objectCategory=person)(objectClass=user)(!(homeMDB=*))(!(msExchHomeServerName=*)))(&(objectCategory=person)(objectClass=user)(|(homeMDB=*)(msExchHomeServerName=*)))(&(objectCategory=person)(objectClass=contact))(objectCategory=group)(objectCategory=publicFolder)(objectCategory=msExchDynamicDistributionList) ))"
+        Try
+            searcher.Sort.PropertyName = "sn"
+            searcher.Sort.Direction = DirectoryServices.SortDirection.Ascending
+        Catch ex As NotImplementedException
+        End Try
+        searcher.Filter = "(&(mailnickname=*)(|(&(objectCategory=person)(objectClass=user)(!(homeMDB=*))(!(msExchHomeServerName=*)))(&(objectCategory=person)(objectClass=user)(|(homeMDB=*)(msExchHomeServerName=*)))(&(objectCategory=person)(objectClass=contact))(objectCategory=group)(objectCategory=publicFolder)(objectCategory=msExchDynamicDistributionList)))"
         searcher.SearchScope = DirectoryServices.SearchScope.Subtree
         Dim results As SearchResultCollection = searcher.FindAll()
         TraceUtils.WriteLine(String.Format("GetAllUsers_And_Groups_From_GlobalAdressList - Found {0} entries", results.Count))
@@ -2039,7 +2051,7 @@ Public Class ADController
                 Dim rpcGroupProps As ResultPropertyCollection = deGroup.Properties
                 Dim member As String
                 For Each member In rpcGroupProps("member")
-                    dsLDAP = New DirectoryEntry("LDAP://" & member)
+                    dsLDAP = New DirectoryEntry("LDAP://" & IIf(Not String.IsNullOrEmpty(_adController), _adController + "/", "") & member)
                     Dim pcolUserProperties As PropertyCollection = dsLDAP.Properties
                     Dim valUserName As Object = pcolUserProperties("sAMAccountName").Value
                     If Not (Nothing Is valUserName) Then
@@ -2073,10 +2085,10 @@ Public Class ADController
         userEntry.RefreshCache()
 
         If userEntry.Properties.Contains("altRecipient") Then
-            userEntry.Properties("altRecipient").Clear()
+            userEntry.Properties("altRecipient").Value = Nothing
         End If
         If userEntry.Properties.Contains("deliverAndRedirect") Then
-            userEntry.Properties("deliverAndRedirect").Clear()
+            userEntry.Properties("deliverAndRedirect").Value = Nothing
         End If
 
         If String.Empty <> forwardUser Then
@@ -2101,10 +2113,10 @@ Public Class ADController
             userEntry.RefreshCache()
 
             If userEntry.Properties.Contains("altRecipient") Then
-                userEntry.Properties("altRecipient").Clear()
+                userEntry.Properties("altRecipient").Value = Nothing
             End If
             If userEntry.Properties.Contains("deliverAndRedirect") Then
-                userEntry.Properties("deliverAndRedirect").Clear()
+                userEntry.Properties("deliverAndRedirect").Value = Nothing
             End If
 
             userEntry.CommitChanges()

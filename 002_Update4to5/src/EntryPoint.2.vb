@@ -326,6 +326,14 @@ Friend Class EntryPoint
             End If
 
 
+            ' The splash shows while the start goes on; the first Idle event closes it.
+            _splash = New frm_Information
+            CType(_splash, frm_Information)(0) = "Version: " & Application.ProductVersion
+            CType(_splash, frm_Information)(1) = strLoggedInUser
+            CType(_splash, frm_Information)(2) = ReturnLanguageString("Load") & "..."
+            _splash.Show()
+            Application.DoEvents()
+
             ' Loads the view options of the named user over those of the logged-in user; an
             ' unknown name leaves them unchanged.
             If strViewForUser <> "" Then CheckUserView(strViewForUser)

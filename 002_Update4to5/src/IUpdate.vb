@@ -119,7 +119,7 @@ Public Class IUpdate
             Dim AutoUpdateFilePath As String = PathForOpen & "autoupdate.exe"
 
             If IO.File.Exists(AutoUpdateFilePath) Then
-                AutoUpdateFilePath = PathForOpen & "autoupdate.exe " & """" & UnZipPath & """ """ & BaseFolder
+                AutoUpdateFilePath = PathForOpen & "autoupdate.exe " & """" & UnZipPath & """ """ & BaseFolder & """"
                 Dim i As Integer = Shell(AutoUpdateFilePath, vbNormalFocus, False, -1)
                 Application.Exit()
 

@@ -1125,6 +1125,20 @@ Module OofDb
 
     End Function
     ''' <summary>
+    ''' Every row of the Users table, read into UsersTableReader items for the service users table.
+    ''' </summary>
+    Public Function SelectAllUsers() As List(Of UsersTableReader)
+        Dim list As New List(Of UsersTableReader)
+        Using users As New UsersDataReader(BuildCommand("SELECT * FROM Users").ExecuteReader())
+            Do While users.Read()
+                list.Add(New UsersTableReader With {.Usr_id = users.Id, .Username = users.UserName, .Language = users.Language, _
+                    .ShowForwardPanel = users.ShowForwardPanel, .ShowDateButton = users.ShowDateButton, _
+                    .ShowHideGrpMnu = users.ShowHideGrpMnu, .ShowOnlyThisGrp = users.ShowOnlyThisGrp})
+            Loop
+        End Using
+        Return list
+    End Function
+    ''' <summary>
     ''' Same ownership rule as SelectUserByName. Groups is bracketed in the SQL; Nothing is looked
     ''' up as an empty GroupName.
     ''' </summary>

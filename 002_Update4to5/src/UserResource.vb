@@ -93,7 +93,7 @@ Public Class UserResource
                         oofSettings.ExternalReply.Message = GetOofMessageTextRepresentation(oofSettings.ExternalReply.Message)
                     End If
                 Catch ex As Exception
-                    TraceUtils.WriteLine(ex.ToString, "Error in Translate EX-Message to Text", MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    TraceUtils.WriteLine("Error in Translate EX-Message to Text: {0}", ex.ToString)
                 End Try
             Else
                 oofSettings.ExternalReply.Message = String.Empty
@@ -107,7 +107,7 @@ Public Class UserResource
                         oofSettings.InternalReply.Message = GetOofMessageTextRepresentation(oofSettings.InternalReply.Message)
                     End If
                 Catch ex As Exception
-                    TraceUtils.WriteLine(ex.ToString, "Error in Translate INT-Message to Text", MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    TraceUtils.WriteLine("Error in Translate INT-Message to Text: {0}", ex.ToString)
                 End Try
             Else
                 oofSettings.InternalReply.Message = String.Empty

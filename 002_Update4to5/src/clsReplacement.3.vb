@@ -557,7 +557,7 @@ Partial Public Class clsReplacement
 
             If _user.AltRecipienthomePhone = "" Then
                 s2 = Replace(s2, "@@oofforwardhomePhone ", _user.AltRecipienthomePhone)
-                s2 = ReplaceInHTM(s2, "##oofforwardhomePhone")
+                s2 = ReplaceInTXT(s2, "##oofforwardhomePhone")
             End If
             s2 = Replace(s2, "@@oofforwardhomePhone", _user.AltRecipienthomePhone)
             s2 = Replace(s2, "##oofforwardhomePhone", _user.AltRecipienthomePhone)

@@ -1,0 +1,58 @@
+-- The settings database at version 1. The program lifts it to the current version on start
+-- (OofDb.MakeDataBaseUpdate). Make it beside Update4to5.exe with: sqlite3 ci-oof.mdb < ci-oof.sql
+CREATE TABLE Preferences (
+  id INTEGER PRIMARY KEY,
+  dbVersion LONG,
+  Adminpass TEXT(255),
+  Name TEXT(255),
+  EMail TEXT(255),
+  ExchangeServer TEXT(255),
+  ExchangeUser TEXT(255),
+  [PassWord] TEXT(255),
+  Domain TEXT(255),
+  IsExchange2007 BIT NOT NULL DEFAULT 0,
+  UseSSL BIT NOT NULL DEFAULT 0,
+  Username TEXT(255),
+  Quantity LONG,
+  MDate TEXT(255),
+  Maintenance LONG,
+  Serial TEXT(255),
+  Dayfinder LONG,
+  StartDayOfWeek LONG,
+  DaysOfWeek LONG,
+  SetOnly BIT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE Users (
+  id INTEGER PRIMARY KEY,
+  UserName TEXT(255),
+  Language TEXT(255)
+);
+
+CREATE TABLE UserProperties (
+  id INTEGER PRIMARY KEY,
+  sAMAccountName TEXT(255),
+  cioofFrom DATETIME,
+  cioofTo DATETIME,
+  Forward TEXT(255),
+  ToMeToo BIT NOT NULL DEFAULT 0,
+  Notes TEXT(255)
+);
+
+CREATE TABLE Groups (
+  id INTEGER PRIMARY KEY,
+  Groupname TEXT(255),
+  OOFTemplate TEXT(255),
+  Priority LONG
+);
+
+CREATE TABLE ToofUsers (
+  id INTEGER PRIMARY KEY,
+  Users TEXT(255)
+);
+
+-- Version 1 kept both passwords in plain text; the update encrypts them.
+INSERT INTO Preferences (id, dbVersion, Adminpass, Name, EMail, ExchangeServer, ExchangeUser, [PassWord], Domain,
+  IsExchange2007, UseSSL, Username, Quantity, MDate, Maintenance, Serial, Dayfinder, StartDayOfWeek, DaysOfWeek, SetOnly)
+VALUES (1, 1, 'admin', 'Administrator', 'admin@example.test', '127.0.0.1', 'Administrator', 'Admin#2024', 'example.test',
+  1, 0, '', 10, '01.01.2010', 1, '', 30, 0, 5, 0);
