@@ -307,7 +307,7 @@ Public Class IUpdate
 
         lblUserInfo.Visible = True
         lblSupportInfo.Visible = True
-        Dim dtSupportUntil As Date = DateAdd(DateInterval.Year, cSettings.INI_MaintenanceDuration, cSettings.INI_MaintenanceDate)
+        Dim dtSupportUntil As Date = DateAdd(DateInterval.Year, cSettings.INI_MaintenanceDuration, CDate(cSettings.INI_MaintenanceDate))
         If INI_StartUpLanguage.ToLower.StartsWith("en", StringComparison.InvariantCultureIgnoreCase) Then
             lblUserInfo.Text = String.Format(String.Format("Registered for: {0}", cSettings.INI_Username))
             lblSupportInfo.Text = "Support until: " & String.Format("{0:d}", dtSupportUntil)

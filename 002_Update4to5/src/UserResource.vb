@@ -400,7 +400,7 @@ Public Class UserResource
 
         ' Slots 1 to 14 match the range copied in SetValuesForForwarding; slot 0 is not touched.
         For idx As Integer = 1 To 14
-            _user.xData(idx) = String.Empty
+            _user(idx) = String.Empty
         Next
     End Sub
 
@@ -428,7 +428,7 @@ Public Class UserResource
             _user.altDisplayname = forwardUser.DisplayName
 
             For idx As Integer = 1 To 14
-                _user.xData(idx) = forwardUser.xData(idx)
+                _user(idx) = forwardUser.xData(idx)
             Next
         Else
             Dim TheAlternateRecipient As String = info.AltRecipient
@@ -458,7 +458,7 @@ Public Class UserResource
             _user.altDisplayname = forwardUser.DisplayName
 
             For idx As Integer = 1 To 14
-                _user.xData(idx) = forwardUser.xData(idx)
+                _user(idx) = forwardUser.xData(idx)
             Next
         End If
     End Sub
@@ -466,9 +466,8 @@ Public Class UserResource
     ''' <summary>
     ''' Follows absences that start exactly on the candidate return date, including time of day. On
     ''' a match, the candidate moves to one working day after the end date (truncated to midnight)
-    ''' of the entry at the same index in CurrentUser_Appointments, and the search starts again. It
-    ''' stops when no appointment starts on the candidate. For example, candidate Mon and an absence
-    ''' Mon to Wed give Thu.
+    ''' of that appointment, and the search starts again. It stops when no appointment starts on the
+    ''' candidate. For example, candidate Mon and an absence Mon to Wed give Thu.
     ''' </summary>
     Private Function CheckReturnDate(ByVal Appointments As List(Of UserPropertiesInfo), ByVal StartDate As Date, ByVal str_usr As String) As Date
         Dim newDate As Date = StartDate
@@ -483,7 +482,7 @@ Public Class UserResource
 
                 If Appointments.Item(i).From = newStartDate Then
                     occurence = occurence + 1
-                    newStartDate = CurrentUser_Appointments.Item(i).To
+                    newStartDate = Appointments.Item(i).To
                     newStartDate = DateSerial(newStartDate.Year, newStartDate.Month, newStartDate.Day)
                     newDate = AddWorkingDays(newStartDate, 1)
                     Exit For
