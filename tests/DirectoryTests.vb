@@ -32,11 +32,13 @@ Public Class DirectoryTests
             .xtensionAttribut = "15"
         End With
         Trace.Listeners.Add(listener)
+        AddHandler AppDomain.CurrentDomain.FirstChanceException, Sub(o, e) If TypeOf e.Exception Is NotImplementedException Then File.AppendAllText("/tmp/nie.log", Environment.StackTrace & vbLf)
         Settings.CheckSettings()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Trace.Listeners.Remove(listener)
+        File.AppendAllText("/tmp/dirtests.log", log.ToString())
     End Sub
 
     <Fact>
@@ -182,7 +184,7 @@ Public Class DirectoryTests
 
         myADcontroller.SetForwardingAddressForUser("CN=Carla Engel" & Staff, "CN=Anna Berg" & Staff)
         CurrentUser = myADcontroller.GetUserBysAMAccountName("cengel")
-        Dim ws As New clsWebService()
+        Dim ws As New clsWebService("Administrator", "Admin#2024", "example.test", False)
         ws.SetForwardInfo(True)
         ws.ResetForwardInfo()
         Assert.Equal("", myADcontroller.GetUserBysAMAccountName("cengel").AltRecipient)

@@ -19,6 +19,7 @@ Public Class IUpdateTests
     Private ReadOnly dbFolder As String = Path.Combine(work, "db") & "/"
     Private ReadOnly servers As New List(Of Process)
     Private ReadOnly messages As New List(Of String)
+    Private failure As Exception
 
     Public Sub New()
         Directory.CreateDirectory(served)
@@ -214,6 +215,7 @@ Public Class IUpdateTests
     ' The update window with the proxy fields pointing at this machine.
     Private Function ShowWindow(ByVal proxyPort As String) As IUpdate
         Dim f As New IUpdate
+        AddHandler f.BackgroundWorker1.RunWorkerCompleted, Sub(o, e) If e.Error IsNot Nothing Then Fail(e.Error)
         f.Show()
         f.chkUseProxy.Checked = True
         f.txtProxyAddress.Text = "127.0.0.1"
@@ -237,11 +239,12 @@ Public Class IUpdateTests
     End Sub
 
     ' Runs body on a UI thread of its own; every message box shown meanwhile (from any thread)
-    ' is recorded in messages and closed, as a user pressing OK.
+    ' is recorded in messages and closed, as a user pressing OK. An exception the window swallows
+    ' (in Load, in the download worker) fails the test.
     Private Sub OnUiThread(ByVal body As Action)
-        Dim failure As Exception = Nothing
         Dim t As New Thread(
             Sub()
+                AddHandler Application.ThreadException, Sub(o, e) Fail(e.Exception)
                 Try
                     Dim seen As New HashSet(Of Form)
                     Using timer As New System.Windows.Forms.Timer With {.Interval = 50}
@@ -250,13 +253,17 @@ Public Class IUpdateTests
                         body()
                     End Using
                 Catch ex As Exception
-                    failure = ex
+                    Fail(ex)
                 End Try
             End Sub)
         t.SetApartmentState(ApartmentState.STA)
         t.Start()
         t.Join()
         If failure IsNot Nothing Then ExceptionDispatchInfo.Capture(failure).Throw()
+    End Sub
+
+    Private Sub Fail(ByVal ex As Exception)
+        If failure Is Nothing Then failure = ex
     End Sub
 
     ' Mono's message box is a form of its own keeping its text in msgbox_text.

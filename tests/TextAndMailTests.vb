@@ -116,6 +116,7 @@ Public Class TextAndMailTests
         Try
             Dim stored As String = File.ReadAllText(Assert.Single(Directory.GetFiles(Path.Combine(folder, "new")))).Replace(vbCr, "")
             Dim parts As String() = stored.Split({vbLf & vbLf}, 2, StringSplitOptions.None)
+            parts(0) &= vbLf
             Assert.Contains("Subject: Out-of-office report" & vbLf, parts(0))
             Assert.Contains("X-MailFrom: oof@example.test" & vbLf, parts(0))
             Assert.Contains("X-RcptTo: admin@example.test" & vbLf, parts(0))

@@ -1589,7 +1589,6 @@ Public Class ADController
                         allGroupListGroups.Add(theGroup)
                     End If
                 End If
-                grp.Close()
             Next
         End If
         entry.Close()
@@ -1884,7 +1883,6 @@ Public Class ADController
                     Catch ex As Exception
                     End Try
                     If m_check Then allexchangeServerUsers.Add(GroupasUser)
-                    grp.Close()
                 Next
             End If
             entry.Close()
@@ -1976,8 +1974,6 @@ Public Class ADController
                 End Try
                 If m_check Then allGroupListGroups.Add(GroupasUser)
 
-                grp.Close()
-                grp.Close()
 
             Next
         End If

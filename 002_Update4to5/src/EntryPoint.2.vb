@@ -280,7 +280,7 @@ Friend Class EntryPoint
 
             ' Authentifizierung
 
-            Dim bnsUserAuth As Boolean = True
+            Dim bnsUserAuth As Boolean = Not AdminLogin
 
 
             If LogInRequired Then bnsUserAuth = True
