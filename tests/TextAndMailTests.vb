@@ -3,7 +3,6 @@ Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports Update4to5
-Imports Update4to5.DB
 
 ' Issue 8: out-of-office texts with template variables, the helpers of modConvert4to5, the mail
 ' report (Debian's python3-aiosmtpd as the mail server) and the version 4 configuration file.
@@ -34,6 +33,7 @@ Public Class TextAndMailTests
         Dim anna As New UserResource("aberg")
 
         ' Mon to Fri, then an absence from the following Monday: the end and the return day move on.
+        ' The user's own xData stay when the forwarding fields are blanked (here) or filled (below).
         Dim away As New UserPropertiesInfo With {.From = #3/4/2024#, .To = #3/8/2024#, .NoteXtnd = "fair"}
         Dim nextAway As New UserPropertiesInfo With {.From = #3/11/2024#, .To = #3/13/2024#}
         Dim text As String = String.Join(vbCrLf, {

@@ -19,7 +19,7 @@ Namespace Global.SautinSoft
 
         ''' <summary>
         ''' Head, style, script and comments are dropped; white space collapses as a browser does;
-        ''' br and the end of a block (p, div, li, tr, headings) become line breaks; the other
+        ''' br and the end of a block (p, div, li, tr, headings) become line breaks (Environment.NewLine); the other
         ''' tags go and the entities are decoded.
         ''' </summary>
         Public Function ConvertString(ByVal html As String) As String
@@ -30,10 +30,10 @@ Namespace Global.SautinSoft
                 s = System.Text.RegularExpressions.Regex.Replace(s, "<a\s[^>]*href\s*=\s*[""']?([^""'\s>]+)[^>]*>(.*?)</a\s*>",
                     Function(m) If(m.Groups(2).Value.Trim() = m.Groups(1).Value, m.Groups(2).Value, m.Groups(2).Value & " (" & m.Groups(1).Value & ")"), opts)
             End If
-            s = System.Text.RegularExpressions.Regex.Replace(s, "<br\s*/?>|</(p|div|li|tr|h[1-6])\s*>", vbCrLf, opts)
+            s = System.Text.RegularExpressions.Regex.Replace(s, "<br\s*/?>|</(p|div|li|tr|h[1-6])\s*>", Environment.NewLine, opts)
             s = System.Text.RegularExpressions.Regex.Replace(s, "<[^>]*>", "")
             s = System.Net.WebUtility.HtmlDecode(s).Replace(ChrW(160), " "c)
-            s = System.Text.RegularExpressions.Regex.Replace(s, " *\r\n *", vbCrLf)
+            s = System.Text.RegularExpressions.Regex.Replace(s, " *\r?\n *", Environment.NewLine)
             Return s.Trim()
         End Function
 
