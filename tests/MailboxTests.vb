@@ -124,13 +124,12 @@ Public Class MailboxTests
     Public Sub Gal_NamesAndUserByMail_CheckSettingsBranches()
         Dim ws As New clsWebService("Administrator", "Admin#2024", "example.test", False)
         cWS = ws
-        ws.InitSession2010(Bernd)
+        ' The stand-in knows a mailbox once it is used; Anna's stored contact gives her name.
         ws.InitSession2010(Anna)
+        ws.WebServiceGet(Bernd)
         Assert.True(ws.Service_Contact_Create(New User("aberg") With {.Mail = Anna, .DisplayName = "Berg, Anna", .givenName = "Anna", .MemberOf = {}}))
 
         Dim found As List(Of String()) = ws.GetGALUsers(0, "b")
-        Dim dbg = New Service("http://x/", New NetworkCredential("Administrator", "Admin#2024", "example.test")).FindItem(New StandardFolderId(StandardFolder.Contacts))
-        Console.Error.WriteLine("DBG " & String.Join("|", dbg.Items.Cast(Of Contact).Select(Function(c) c.Email1Address & "/" & c.Email1DisplayName)) & String.Join("|", ws.GetGALUsers(0, "").Select(Function(f) f(0) & "/" & f(1))))
         Assert.Equal({"Berg, Anna", "bernd.vogel"}, found.Select(Function(f) f(0)))
         Assert.Equal({Anna, Bernd}, found.Select(Function(f) f(1)))
         Assert.Single(ws.GetGALUsers(1, "b"))
@@ -139,6 +138,7 @@ Public Class MailboxTests
         Dim b As User = ws.GetGALUserBysAMAccountName(Bernd)
         Assert.Equal("bernd.vogel", b.OurDisplayName)
         Assert.Equal(Bernd, b.Mail)
+        ' A stored contact replaces the address book entry.
         Dim a As User = ws.GetGALUserBysAMAccountName(Anna)
         Assert.Equal("Anna", a.givenName)
         Assert.False(String.IsNullOrEmpty(a.ExchangeID))
