@@ -12,7 +12,7 @@ Public Class AutoupdateTests
     Private ReadOnly Display As String
 
     Public Sub New()
-        Dim root As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim root As String = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location)
         Do Until Directory.Exists(Path.Combine(root, "001_autoupdate"))
             root = Path.GetDirectoryName(root)
         Loop

@@ -9,7 +9,7 @@ Public Class DatabaseTests
 
     Public Sub New()
         Directory.CreateDirectory(folder)
-        Sqlite(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../002_Update4to5/src/ci-oof.sql")))
+        Sqlite(File.ReadAllText(Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "../../002_Update4to5/src/ci-oof.sql")))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -32,13 +32,11 @@ Public Class DirectoryTests
             .xtensionAttribut = "15"
         End With
         Trace.Listeners.Add(listener)
-        AddHandler AppDomain.CurrentDomain.FirstChanceException, Sub(o, e) If TypeOf e.Exception Is NotImplementedException Then File.AppendAllText("/tmp/nie.log", Environment.StackTrace & vbLf)
         Settings.CheckSettings()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Trace.Listeners.Remove(listener)
-        File.AppendAllText("/tmp/dirtests.log", log.ToString())
     End Sub
 
     <Fact>
@@ -47,7 +45,7 @@ Public Class DirectoryTests
         Directory.CreateDirectory(folder)
         Try
             Dim db As String = Path.Combine(folder, "ci-oof.mdb")
-            Sqlite(db, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../002_Update4to5/src/ci-oof.sql")))
+            Sqlite(db, File.ReadAllText(Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "../../002_Update4to5/src/ci-oof.sql")))
             Dim conStr As String = "Data Source=" & db & ";Provider=Microsoft.Jet.OLEDB.4.0;"
             OofDb.ConnectDb(conStr)
             connProvider = New AccessDBConnectionProvider(conStr)
@@ -78,13 +76,17 @@ Public Class DirectoryTests
         Assert.Equal("LDAP://127.0.0.1/CN=Configuration,DC=example,DC=test", myADcontroller.configurationADEntry.Path)
         Assert.Contains("ADC Init - Homemdb-Count: 2", log.ToString())
 
+        ' Stopped: Init ends in an error (no fallback host, example.test does not resolve), which
+        ' EntryPoint's first CheckSettings ignores; the login dialog follows and Admin gets in.
         server.Stop()
         Try
             LastSucessFullADController = String.Empty
             log.GetStringBuilder().Clear()
-            Settings.CheckSettings()
-            Assert.Contains("ADC Init - Exit", log.ToString())
+            Dim sw As Stopwatch = Stopwatch.StartNew()
+            Record.Exception(Sub() Settings.CheckSettings())
+            Assert.InRange(sw.Elapsed.TotalSeconds, 0, 10)
             Assert.DoesNotContain("Homemdb-Count", log.ToString())
+            Assert.True(LogIn("Admin", cSettings.AdminPass))
         Finally
             server.Start()
         End Try
@@ -179,14 +181,22 @@ Public Class DirectoryTests
         mySelected_user = Nothing
         Dim carla As New UserResource("cengel")
         Assert.Equal("CN=Bernd Vogel" & Staff, carla.GetForwardInfo().AltRecipient)
+        Dim saved As clsWebService = cWS
+        cWS = New clsWebService("Administrator", "Admin#2024", "example.test", False)
+        cWS.ewsService = New Independentsoft.Exchange.Service("http://127.0.0.1/ews/Exchange.asmx", New Net.NetworkCredential("Administrator", "Admin#2024")) With {
+            .RequestServerVersion = Independentsoft.Exchange.RequestServerVersion.Exchange2013}
+        Try
+            carla.SetForwardInfo(New ForwardInfo With {.AltRecipient = "CN=Anna Berg" & Staff, .DeliverAndRedirect = True})
+        Finally
+            cWS = saved
+        End Try
+        Assert.Equal("CN=Anna Berg" & Staff, myADcontroller.GetUserBysAMAccountName("cengel").AltRecipient)
         carla.ResetForwardInfo()
         Assert.Equal("", myADcontroller.GetUserBysAMAccountName("cengel").AltRecipient)
 
         myADcontroller.SetForwardingAddressForUser("CN=Carla Engel" & Staff, "CN=Anna Berg" & Staff)
         CurrentUser = myADcontroller.GetUserBysAMAccountName("cengel")
-        Dim ws As New clsWebService("Administrator", "Admin#2024", "example.test", False)
-        ws.SetForwardInfo(True)
-        ws.ResetForwardInfo()
+        Call New clsWebService("Administrator", "Admin#2024", "example.test", False).ResetForwardInfo()
         Assert.Equal("", myADcontroller.GetUserBysAMAccountName("cengel").AltRecipient)
     End Sub
 
@@ -267,7 +277,7 @@ Public Class DirectoryServer
     End Sub
 
     Public Sub Start()
-        Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../stubs/ActiveDirectory/bin/ActiveDirectory.exe")
+        Dim exe As String = Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "../../stubs/ActiveDirectory/bin/ActiveDirectory.exe")
         process = Process.Start(New ProcessStartInfo(exe, "389") With {.UseShellExecute = False, .RedirectStandardOutput = True})
         process.BeginOutputReadLine()
         Dim sw As Stopwatch = Stopwatch.StartNew()

@@ -20,6 +20,8 @@ Public Class IUpdateTests
     Private ReadOnly servers As New List(Of Process)
     Private ReadOnly messages As New List(Of String)
     Private failure As Exception
+    ' The build folder (the runner may run a shadow copy of the test assembly).
+    Private Shared ReadOnly binFolder As String = Path.GetDirectoryName(New Uri(GetType(IUpdateTests).Assembly.CodeBase).LocalPath)
 
     Public Sub New()
         Directory.CreateDirectory(served)
@@ -113,7 +115,7 @@ Public Class IUpdateTests
             Sub()
                 Using f As IUpdate = ShowWindow(port.ToString())
                     f.btnDownload.Enabled = True
-                    f.btnDownload.PerformClick()
+                    Press(f.btnDownload)
                     PumpUntil(Function() f.Label4.Text.StartsWith("Load "))
                     Click(f, f.btnCancel)
                     Assert.Equal({"Download aborted"}, messages)
@@ -196,7 +198,7 @@ Public Class IUpdateTests
         probe.Start()
         Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DownloadServer.exe")
+        Dim exe As String = Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "DownloadServer.exe")
         Dim info As New ProcessStartInfo(exe, """" & served & """ " & port & " " & delayMs) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         servers.Add(Process.Start(info))
         Dim sw As Stopwatch = Stopwatch.StartNew()
@@ -223,9 +225,16 @@ Public Class IUpdateTests
         Return f
     End Function
 
+    ' Clicks the button. Mono's WinForms context hands the worker's end to the first UI thread
+    ' of the process, so the end is handed to the thread pool instead.
+    Private Shared Sub Press(ByVal button As Control)
+        SynchronizationContext.SetSynchronizationContext(New SynchronizationContext())
+        CType(button, Button).PerformClick()
+    End Sub
+
     ' Clicks the button and waits until the download it started has ended.
     Private Shared Sub Click(ByVal f As IUpdate, ByVal button As Control)
-        CType(button, Button).PerformClick()
+        Press(button)
         PumpUntil(Function() Not f.BackgroundWorker1.IsBusy)
     End Sub
 
@@ -281,7 +290,7 @@ Public Class IUpdateTests
         Dim program As String = Path.Combine(work, "program") & "/"
         Directory.CreateDirectory(program)
         If withAutoupdate Then
-            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "autoupdate.exe"), program & "autoupdate.exe")
+            File.Copy(Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "autoupdate.exe"), program & "autoupdate.exe")
             File.WriteAllText(program & "Autoupdate.txt", "-1")
         End If
         PathForOpen = program

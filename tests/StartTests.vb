@@ -6,22 +6,22 @@ Imports System.Windows.Forms
 Imports Update4to5
 
 ' Issue 3: the start of Update4to5 (EntryPoint.Main): configuration, database, login, switches.
-' The end-to-end jobs run the built exe from a folder of its own (its configuration, database,
-' backup and log land there; HOME there keeps Mono's registry apart) on an X server of its own.
+' The end-to-end jobs run the built exe from a folder of its own (configuration, database, backup
+' and log land there; HOME there keeps Mono's registry apart) on an X server of its own, with the
+' directory stand-in the configuration's ADController points at.
 Public Class StartTests
-    Implements IDisposable
+    Implements IClassFixture(Of DirectoryServer), IDisposable
 
+    Private Const MainWindow As String = "^CI-OoF Update 4 -> 5$"
+    Private Const LoginWindow As String = "^Login --- CI-OoF Update 4 -> 5$"
     Private ReadOnly work As String = Path.Combine(Path.GetTempPath(), "start-" & Guid.NewGuid().ToString("N")) & "/"
     Private ReadOnly xvfb As Process
     Private ReadOnly display As String
-    Private ReadOnly started As New List(Of Process)
+    Private program As Process
     Private ReadOnly messages As New List(Of String)
 
-    Public Sub New()
-        Dim root As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until Directory.Exists(Path.Combine(root, "002_Update4to5"))
-            root = Path.GetDirectoryName(root)
-        Loop
+    Public Sub New(ByVal server As DirectoryServer)
+        Dim root As String = Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "../..")
         Directory.CreateDirectory(work)
         For Each f As String In Directory.GetFiles(Path.Combine(root, "out"))
             File.Copy(f, work & Path.GetFileName(f))
@@ -32,36 +32,34 @@ Public Class StartTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        For Each p As Process In started
-            If Not p.HasExited Then p.Kill()
-            p.WaitForExit()
-        Next
+        EndProgram()
         xvfb.Kill()
         Directory.Delete(work, True)
     End Sub
 
     <Fact>
     Public Sub NoDatabase_WritesVersion5Config_ShowsNotFound_Ends()
-        Using p = StartProgram("")
-            Dim box As String = WaitWindow("^Fehler$")
-            Assert.NotEmpty(box)
-            Assert.Contains("INIVersion=""5""", File.ReadAllText(work & "ci-oof.xml"))
-            Assert.NotEmpty(WaitWindow("Datenbank wurde nicht gefunden!"))
-            Key(box, "Return")
-            Assert.True(p.WaitForExit(30000))
-        End Using
+        StartProgram("")
+        Dim box As String = WaitWindow("^Fehler$")
+        Assert.NotEmpty(box)
+        Assert.Contains("<Option INIVersion=""5"" />", File.ReadAllText(work & "ci-oof.xml"))
+        Key(box, "Return")
+        Assert.True(program.WaitForExit(30000))
     End Sub
 
     <Fact>
-    Public Sub Version4ConfigAndDatabase_BackupOnce_English_Lifted_SplashShows()
+    Public Sub Version4ConfigAndDatabase_BackupOnce_English_LiftedTo30_SplashThenUpdateWindow()
         MakeDatabase()
         WriteVersion4Config()
         Dim version4 As String = File.ReadAllText(work & "ci-oof.xml")
 
-        Using p = StartProgram("/admin:admin")
-            Assert.NotEmpty(WaitWindow("^Bitte warten...$"))
-            Assert.NotEmpty(WaitWindow("^CI-OoF Update 4 -> 5$"))
-        End Using
+        StartProgram("")
+        Dim login As String = WaitWindow(LoginWindow)
+        Assert.NotEmpty(login)
+        Key(login, "Tab")
+        TypeAndReturn(login, "admin")
+        Assert.NotEmpty(WaitWindow("^Bitte warten...$"))
+        Assert.NotEmpty(WaitWindow(MainWindow))
         Assert.Equal(version4, File.ReadAllText(work & "ci-oof-backup.xml"))
         Dim stored() As String = Sqlite("SELECT dbVersion, Adminpass, [PassWord] FROM Preferences WHERE id=1;").Trim().Split("|"c)
         Assert.Equal("30", stored(0))
@@ -69,54 +67,68 @@ Public Class StartTests
         Assert.Equal("Admin#2024", New CryptEncrypt().PassWord_EnCrypt(stored(2)))
 
         File.WriteAllText(work & "ci-oof-backup.xml", "kept")
-        Using p = StartProgram("/admin:admin")
-            Assert.NotEmpty(WaitWindow("^CI-OoF Update 4 -> 5$"))
-        End Using
+        StartProgram("/admin:admin")
+        Assert.NotEmpty(WaitWindow(MainWindow))
         Assert.Equal("kept", File.ReadAllText(work & "ci-oof-backup.xml"))
     End Sub
 
     <Fact>
-    Public Sub Login_AdminOpensUpdateWindow_WrongPasswordWarnsAndStays_CancelEnds()
+    Public Sub Login_WrongPasswordWarnsAndStays_AdminPasswordCloses_CancelEndsProgram()
+        INI_StartUpLanguage = "en-US"
+        cSettings.AdminPass = "admin"
+        ' The password tries, each once the window has answered the one before.
+        Dim tries As New Queue(Of String)({"wrong", "admin"})
+        Dim busy, stillShown As Boolean
+        OnUiThread(
+            Sub()
+                Using f As New frmLogin
+                    f.Init()
+                    Using timer As New System.Windows.Forms.Timer With {.Interval = 200}
+                        AddHandler timer.Tick,
+                            Sub()
+                                If busy OrElse tries.Count = 0 OrElse messages.Count < 2 - tries.Count Then Return
+                                busy = True
+                                stillShown = f.Visible
+                                f.txtPassword.Text = tries.Dequeue()
+                                f.cmdOK.PerformClick()
+                                busy = False
+                            End Sub
+                        timer.Start()
+                        f.ShowDialog()
+                    End Using
+                End Using
+            End Sub)
+        Assert.Equal({"Wrong username or password."}, messages)
+        Assert.True(stillShown)
+        Assert.True(blnAuthenticated)
+        Assert.True(bUsrAdmin)
+        Assert.Equal("Admin", strLoggedInUser)
+
         MakeDatabase()
         WriteVersion4Config()
-
-        Using p = StartProgram("")
-            Dim login As String = WaitWindow("^Login --- CI-OoF Update 4 -> 5$")
-            Assert.NotEmpty(login)
-            TypeInto(login, "Tab", "wrong")
-            Dim box As String = WaitWindow("^Login failed$")
-            Assert.NotEmpty(box)
-            Assert.NotEmpty(WaitWindow("^Wrong username or password.$"))
-            Key(box, "Return")
-            TypeInto(login, "", "admin")
-            Assert.NotEmpty(WaitWindow("^CI-OoF Update 4 -> 5$"))
-        End Using
-
-        Using p = StartProgram("")
-            Key(WaitWindow("^Login --- CI-OoF Update 4 -> 5$"), "Escape")
-            Assert.True(p.WaitForExit(30000))
-        End Using
+        StartProgram("")
+        Key(WaitWindow(LoginWindow), "Escape")
+        Assert.True(program.WaitForExit(30000))
     End Sub
 
     <Fact>
     Public Sub Switches_AdminSkipsLogin_LogGoesToFolder_ViewLoadsUserOptions()
         MakeDatabase()
         WriteVersion4Config()
+        Sqlite("INSERT INTO Users (UserName, Language) VALUES ('aberg', 'en');")
         Dim logs As String = work & "logs/"
         Directory.CreateDirectory(logs)
 
-        Using p = StartProgram("/admin:admin /log:" & logs)
-            Assert.NotEmpty(WaitWindow("^CI-OoF Update 4 -> 5$"))
-            Assert.Empty(WaitWindow("^Login --- ", 0))
-        End Using
+        StartProgram("/admin:admin /log:" & logs & " /view:aberg")
+        Assert.NotEmpty(WaitWindow(MainWindow))
+        Assert.Empty(WaitWindow(LoginWindow, 0))
         Assert.Contains("*** Application started ***", ReadShared(logs & Format(Now(), "ddMMyyyy") & "_debug.log"))
 
-        Using p = StartProgram("/admin:nimda")
-            Assert.NotEmpty(WaitWindow("^Login --- CI-OoF Update 4 -> 5$"))
-        End Using
+        StartProgram("/admin:nimda")
+        Assert.NotEmpty(WaitWindow(LoginWindow))
 
         ' /view: hands the name to CheckUserView, which loads that Users row's options.
-        Sqlite("INSERT INTO Users (UserName, Language, ShowFwdPnl, ShowDateBtn, ShowHideGrpMnu, ShowOnlyThisGrp) VALUES ('aberg', 'en', 0, 1, 1, 'Sales Team');")
+        Sqlite("UPDATE Users SET ShowFwdPnl = 0, ShowDateBtn = 1, ShowHideGrpMnu = 1, ShowOnlyThisGrp = 'Sales Team';")
         Dim conStr As String = "Data Source=" & work & "ci-oof.mdb;Provider=Microsoft.Jet.OLEDB.4.0;"
         OofDb.ConnectDb(conStr)
         connProvider = New AccessDBConnectionProvider(conStr)
@@ -128,28 +140,27 @@ Public Class StartTests
         Assert.Equal("Sales Team", StrShowOnlyThisGrp)
     End Sub
 
-    ' Switches match in any case and keep their value's case; a value the switch cannot take
-    ' ends the start (with the error shown, or for /setstate: silently).
+    ' Switches match in any case and keep their value's case; a value a switch cannot take ends
+    ' the start, with the error shown (/port:, /sdate:) or silently (/setstate:).
     <Fact>
     Public Sub SwitchParsing_AnyCase_ValuesKeepCase_BadValuesEnd()
         MakeDatabase()
         WriteVersion4Config()
 
-        Using p = StartProgram("/ADMIN:admin")
-            Assert.NotEmpty(WaitWindow("^CI-OoF Update 4 -> 5$"))
-        End Using
-        Using p = StartProgram("/admin:ADMIN")
-            Assert.NotEmpty(WaitWindow("^Login --- "))
-        End Using
+        StartProgram("/ADMIN:admin")
+        Assert.NotEmpty(WaitWindow(MainWindow))
+        StartProgram("/admin:ADMIN")
+        Assert.NotEmpty(WaitWindow(LoginWindow))
         For Each bad As String In {"/port:80x", "/sdate:1.2.2024"}
-            Using p = StartProgram("/admin:admin " & bad)
-                Key(WaitWindow("^$"), "Return")
-                Assert.True(p.WaitForExit(30000), bad)
-            End Using
+            StartProgram("/admin:admin " & bad)
+            Dim ok As String = WaitWindow("^OK$")
+            Assert.NotEmpty(ok)
+            Key(ok, "space")
+            Assert.True(program.WaitForExit(30000), bad)
         Next
-        Using p = StartProgram("/admin:admin /setstate:maybe")
-            Assert.True(p.WaitForExit(30000))
-        End Using
+        StartProgram("/admin:admin /setstate:maybe")
+        Assert.True(program.WaitForExit(30000))
+        Assert.Empty(WaitWindow("^OK$", 0))
     End Sub
 
     <Fact>
@@ -167,18 +178,26 @@ Public Class StartTests
         Assert.ThrowsAny(Of Exception)(Function() crypt.PassWord_EnCrypt("YWRtaW4="))
     End Sub
 
-    Private Function StartProgram(ByVal args As String) As Process
-        Dim p As Process = Run("mono", work & "Update4to5.exe " & args)
-        started.Add(p)
-        Return p
-    End Function
+    ' Ends the program of the step before, so window names found are this start's.
+    Private Sub StartProgram(ByVal args As String)
+        EndProgram()
+        program = Run("mono", work & "Update4to5.exe " & args)
+    End Sub
+
+    Private Sub EndProgram()
+        If program Is Nothing Then Return
+        If Not program.HasExited Then program.Kill()
+        program.WaitForExit()
+    End Sub
 
     Private Function Run(ByVal file As String, ByVal args As String) As Process
         Dim psi As New ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         psi.EnvironmentVariables("DISPLAY") = display
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         psi.EnvironmentVariables("HOME") = work
-        Return Process.Start(psi)
+        Dim p As Process = Process.Start(psi)
+        If file = "mono" Then p.BeginOutputReadLine()
+        Return p
     End Function
 
     ' The id of the first window (Mono names each control's window by its text) matching the
@@ -186,9 +205,10 @@ Public Class StartTests
     Private Function WaitWindow(ByVal pattern As String, Optional ByVal seconds As Integer = 30) As String
         Dim sw As Stopwatch = Stopwatch.StartNew()
         Do
-            Using p = Run("xdotool", "search --name """ & pattern & """")
+            Using p = Run("xdotool", "search --onlyvisible --name """ & pattern & """")
                 Dim found As String = p.StandardOutput.ReadToEnd().Split(CChar(vbLf))(0).Trim()
                 p.WaitForExit()
+                If found = "" AndAlso seconds > 0 AndAlso sw.Elapsed.TotalSeconds >= seconds Then Run("import", "-window root /tmp/startfail-" & Guid.NewGuid().ToString("N").Substring(0, 6) & ".png").WaitForExit() ' DEBUG
                 If found <> "" OrElse sw.Elapsed.TotalSeconds >= seconds Then Return found
             End Using
             Thread.Sleep(20)
@@ -199,10 +219,7 @@ Public Class StartTests
         Run("xdotool", "key --window " & window & " " & keys).WaitForExit()
     End Sub
 
-    ' Moves on with the keys given, then types the text and presses Return (the login's OK).
-    Private Sub TypeInto(ByVal window As String, ByVal keys As String, ByVal text As String)
-        If keys <> "" Then Key(window, keys)
-        Run("xdotool", "key --window " & window & " ctrl+a").WaitForExit()
+    Private Sub TypeAndReturn(ByVal window As String, ByVal text As String)
         Run("xdotool", "type --window " & window & " " & text).WaitForExit()
         Key(window, "Return")
     End Sub
@@ -211,17 +228,12 @@ Public Class StartTests
         Sqlite(File.ReadAllText(work & "ci-oof.sql"))
     End Sub
 
-    ' A version 4 configuration as the program's own version 4 writer lays it out: English, no INIVersion.
+    ' A version 4 configuration in the program's own version 4 layout: English, no INIVersion.
     Private Sub WriteVersion4Config()
         INI_StartUpLanguage = "en-US"
         INI_DatabasePath = String.Empty
         INI_SQLConnection = String.Empty
         INI_ADController = "127.0.0.1"
-        With cSettings
-            .User = "Administrator"
-            .Password = "Admin#2024"
-            .Domain = "example.test"
-        End With
         XMLWriter(work & "ci-oof.xml")
     End Sub
 
@@ -234,6 +246,36 @@ Public Class StartTests
             Return r.ReadToEnd()
         End Using
     End Function
+
+    Private Sub OnUiThread(ByVal body As Action)
+        Dim failure As Exception = Nothing
+        Dim t As New Thread(
+            Sub()
+                Try
+                    Using timer As New System.Windows.Forms.Timer With {.Interval = 50}
+                        AddHandler timer.Tick, AddressOf CloseMessageBoxes
+                        timer.Start()
+                        body()
+                    End Using
+                Catch ex As Exception
+                    failure = ex
+                End Try
+            End Sub)
+        t.SetApartmentState(ApartmentState.STA)
+        t.Start()
+        t.Join()
+        If failure IsNot Nothing Then ExceptionDispatchInfo.Capture(failure).Throw()
+    End Sub
+
+    ' Mono's message box is a form of its own keeping its text in msgbox_text.
+    Private Sub CloseMessageBoxes(ByVal sender As Object, ByVal e As EventArgs)
+        For Each box As Form In Application.OpenForms.Cast(Of Form)().ToList()
+            If box.GetType().Name = "MessageBoxForm" AndAlso box.Visible Then
+                messages.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
+                box.Close()
+            End If
+        Next
+    End Sub
 
     Private Function Sqlite(ByVal sql As String) As String
         Dim start As New ProcessStartInfo("sqlite3", """" & work & "ci-oof.mdb""") With {

@@ -17,7 +17,7 @@ Public Class UpdateWindowTests
         Directory.CreateDirectory(folder & "Vorlagen")
         File.WriteAllText(folder & "Vorlagen/staff.txt", "Hello @@givenName, I am away.")
         File.WriteAllText(folder & "Vorlagen/sales.htm", "<html><body><p>Dear <b>@@givenName</b> &amp; team</p></body></html>")
-        Sqlite(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../002_Update4to5/src/ci-oof.sql")) &
+        Sqlite(File.ReadAllText(Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "../../002_Update4to5/src/ci-oof.sql")) &
                "INSERT INTO Groups (Groupname, OOFTemplate, Priority) VALUES ('Sales', 'C:\Vorlagen\sales.htm', 2), ('Staff', 'staff.txt', 1);" &
                "INSERT INTO Users (UserName, Language) VALUES ('aberg', 'en'), ('bkurz', 'de');")
         Environment.SetEnvironmentVariable("EXCHANGE_STUB_DIR", folder & "exchange")

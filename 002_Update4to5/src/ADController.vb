@@ -1790,7 +1790,7 @@ Public Class ADController
                 Dim rpcGroupProps As ResultPropertyCollection = deGroup.Properties
                 Dim member As String
                 For Each member In rpcGroupProps("member")
-                    dsLDAP = New DirectoryEntry("LDAP://" & IIf(Not String.IsNullOrEmpty(_adController), _adController + "/", "") & member)
+                    dsLDAP = New DirectoryEntry("LDAP://" & If(String.IsNullOrEmpty(_adController), "", _adController & "/") & member)
                     Dim pcolUserProperties As PropertyCollection = dsLDAP.Properties
                     Dim valUserName As Object = pcolUserProperties("sAMAccountName").Value
                     If Not (Nothing Is valUserName) Then
@@ -2047,7 +2047,7 @@ Public Class ADController
                 Dim rpcGroupProps As ResultPropertyCollection = deGroup.Properties
                 Dim member As String
                 For Each member In rpcGroupProps("member")
-                    dsLDAP = New DirectoryEntry("LDAP://" & IIf(Not String.IsNullOrEmpty(_adController), _adController + "/", "") & member)
+                    dsLDAP = New DirectoryEntry("LDAP://" & If(String.IsNullOrEmpty(_adController), "", _adController & "/") & member)
                     Dim pcolUserProperties As PropertyCollection = dsLDAP.Properties
                     Dim valUserName As Object = pcolUserProperties("sAMAccountName").Value
                     If Not (Nothing Is valUserName) Then

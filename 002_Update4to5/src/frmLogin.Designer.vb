@@ -75,7 +75,6 @@ Partial Class frmLogin
         '
         Me.cmdOK.BackColor = System.Drawing.SystemColors.Control
         Me.cmdOK.Cursor = System.Windows.Forms.Cursors.Default
-        Me.cmdOK.DialogResult = System.Windows.Forms.DialogResult.OK
         resources.ApplyResources(Me.cmdOK, "cmdOK")
         Me.cmdOK.ForeColor = System.Drawing.SystemColors.ControlText
         Me.cmdOK.Name = "cmdOK"

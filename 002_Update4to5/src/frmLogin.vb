@@ -27,7 +27,6 @@ Public Class frmLogin
                                     ReturnLanguageString("Loginfailedheader"), _
                                     MessageBoxButtons.OK, _
                                     MessageBoxIcon.Error)
-                    Me.DialogResult = Windows.Forms.DialogResult.None
                     txtPassword.SelectAll()
                 End If
 

@@ -33,7 +33,6 @@ End Module
 
 Enum ResultCode
     Success = 0
-    OperationsError = 1
     ProtocolError = 2
     SizeLimitExceeded = 4
     AuthMethodNotSupported = 7
