@@ -53,7 +53,7 @@ Public Class frmLogin
                                 ReturnLanguageString("Loginfailedheader"), _
                                 MessageBoxButtons.OK, _
                                 MessageBoxIcon.Error)
-                ' On failure the caller sees Cancel rather than the OK button's result.
+                ' On failure the caller sees Cancel.
                 Me.DialogResult = Windows.Forms.DialogResult.Cancel
                 txtPassword.SelectAll()
             End If
