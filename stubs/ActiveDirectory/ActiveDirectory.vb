@@ -453,8 +453,9 @@ Class Session
                 Dim tag As Asn1Tag = m.PeekTag()
                 Dim op As New AsnReader(m.ReadEncodedValue(), AsnEncodingRules.BER)
                 Dim op2 As Integer = If(tag.TagClass = TagClass.Application, tag.TagValue, -1)
-                If op2 = 2 Then Exit Do
-                If op2 = 16 Then Continue Do
+                ' After an unbind the client closes the connection itself; closing it first here
+                ' races the shutdown of Mono's LDAP client.
+                If op2 = 2 OrElse op2 = 16 Then Continue Do
                 If HasCriticalControl(m) Then
                     Reply(id, If(op2 = 3, 5, If(op2 Mod 2 = 0 AndAlso op2 <= 14, op2 + 1, 24)), ResultCode.UnavailableCriticalExtension, "critical control not supported")
                     Continue Do
