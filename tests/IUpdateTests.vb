@@ -20,14 +20,15 @@ Public Class IUpdateTests
     Private ReadOnly servers As New List(Of Process)
     Private ReadOnly messages As New List(Of String)
     Private failure As Exception
-    ' The build folder (the runner may run a shadow copy of the test assembly).
-    Private Shared ReadOnly binFolder As String = Path.GetDirectoryName(New Uri(GetType(IUpdateTests).Assembly.CodeBase).LocalPath)
+    Private Shared ReadOnly binFolder As String = Path.GetDirectoryName(GetType(IUpdateTests).Assembly.Location)
 
     Public Sub New()
         Directory.CreateDirectory(served)
         Directory.CreateDirectory(dbFolder)
         INI_StartUpLanguage = "en-US"
         DBPath = dbFolder
+        ' The window reads the date with the culture's layout; the settings' default is day.month.year.
+        cSettings.INI_MaintenanceDate = Today.ToString("yyyy-MM-dd")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -61,6 +62,23 @@ Public Class IUpdateTests
 
     <Fact>
     Public Sub Check_SavesVersion_NewerEnablesDownload_OlderIsUpToDate()
+        ' Application.ProductVersion is the entry assembly's, and the test host's is no number;
+        ' in a domain of its own there is no entry assembly and it is Update4to5's (1.0.0).
+        Dim domain As AppDomain = AppDomain.CreateDomain("check", Nothing, New AppDomainSetup With {.ApplicationBase = binFolder})
+        Try
+            domain.DoCallBack(AddressOf CheckInOwnDomain)
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+    End Sub
+
+    Private Shared Sub CheckInOwnDomain()
+        Using t As New IUpdateTests()
+            t.Check()
+        End Using
+    End Sub
+
+    Private Sub Check()
         Dim port As Integer = StartServer(0)
         File.WriteAllText(Path.Combine(served, "version4.txt"), "99.0.0.0")
         OnUiThread(
@@ -71,8 +89,10 @@ Public Class IUpdateTests
                     Assert.Equal("Internet Version: 99.0.0.0", f.lblversionInternet.Text)
                     Assert.True(f.btnDownload.Enabled)
                     Assert.Empty(messages)
+                End Using
 
-                    File.WriteAllText(Path.Combine(served, "version4.txt"), "0.0.0.1")
+                File.WriteAllText(Path.Combine(served, "version4.txt"), "0.0.0.1")
+                Using f As IUpdate = ShowWindow(port.ToString())
                     Click(f, f.btnCheck)
                     Assert.Equal({ReturnLanguageString("VersionisUpToDate")}, messages)
                 End Using
@@ -134,9 +154,11 @@ Public Class IUpdateTests
                     f.btnDownload.Enabled = True
                     Click(f, f.btnDownload)
                     Assert.Equal(expected, messages)
+                End Using
 
-                    messages.Clear()
-                    f.chkUseProxy.Checked = True
+                messages.Clear()
+                Using f As IUpdate = ShowWindow("80x")
+                    f.btnDownload.Enabled = True
                     Click(f, f.btnDownload)
                     Assert.Equal(expected, messages)
                 End Using
@@ -151,6 +173,8 @@ Public Class IUpdateTests
         INI_PathToServerExecutable = install & "/ci-oof.exe"
         MakeZip(dbFolder & "ci-oof-update.zip")
         File.WriteAllText(dbFolder & "Version5.txt", "99.0.0.0")
+        ' autoupdate joins its paths with backslashes: it runs as the program does, with Mono's path mapping.
+        Environment.SetEnvironmentVariable("MONO_IOMAP", "all")
         OnUiThread(
             Sub()
                 Using f As IUpdate = ShowWindow("")
@@ -173,7 +197,7 @@ Public Class IUpdateTests
 
     <Fact>
     Public Sub ZipUnzip_NotAZip_OrNoAutoupdate_ShowsError()
-        PathForOpen = MakeProgramFolder(False)
+        MakeProgramFolder(False)
         INI_PathToServerExecutable = Path.Combine(work, "install") & "/ci-oof.exe"
         File.WriteAllText(dbFolder & "ci-oof-update.zip", "not a zip")
         OnUiThread(
@@ -198,7 +222,7 @@ Public Class IUpdateTests
         probe.Start()
         Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        Dim exe As String = Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "DownloadServer.exe")
+        Dim exe As String = Path.Combine(binFolder, "DownloadServer.exe")
         Dim info As New ProcessStartInfo(exe, """" & served & """ " & port & " " & delayMs) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         servers.Add(Process.Start(info))
         Dim sw As Stopwatch = Stopwatch.StartNew()
@@ -247,27 +271,35 @@ Public Class IUpdateTests
         Loop
     End Sub
 
-    ' Runs body on a UI thread of its own; every message box shown meanwhile (from any thread)
-    ' is recorded in messages and closed, as a user pressing OK. An exception the window swallows
-    ' (in Load, in the download worker) fails the test.
+    ' Runs body on a UI thread of its own. Every message box shown meanwhile (from any thread) is
+    ' recorded in messages and closed, as a user pressing OK, by a watcher thread (a WinForms
+    ' timer stops ticking under Mono once a box of a worker thread was closed). An exception the
+    ' window swallows (in Load, in the download worker) fails the test.
     Private Sub OnUiThread(ByVal body As Action)
+        Dim done As Boolean = False
+        Dim watcher As New Thread(
+            Sub()
+                Dim seen As New HashSet(Of Form)
+                Do Until done
+                    CloseMessageBoxes(seen)
+                    Thread.Sleep(50)
+                Loop
+            End Sub)
         Dim t As New Thread(
             Sub()
                 AddHandler Application.ThreadException, Sub(o, e) Fail(e.Exception)
                 Try
-                    Dim seen As New HashSet(Of Form)
-                    Using timer As New System.Windows.Forms.Timer With {.Interval = 50}
-                        AddHandler timer.Tick, Sub() CloseMessageBoxes(seen)
-                        timer.Start()
-                        body()
-                    End Using
+                    body()
                 Catch ex As Exception
                     Fail(ex)
                 End Try
             End Sub)
         t.SetApartmentState(ApartmentState.STA)
+        watcher.Start()
         t.Start()
         t.Join()
+        done = True
+        watcher.Join()
         If failure IsNot Nothing Then ExceptionDispatchInfo.Capture(failure).Throw()
     End Sub
 
@@ -275,10 +307,17 @@ Public Class IUpdateTests
         If failure Is Nothing Then failure = ex
     End Sub
 
-    ' Mono's message box is a form of its own keeping its text in msgbox_text.
+    ' Mono's message box is a form of its own keeping its text in msgbox_text. It is closed on its
+    ' own thread once it has a window.
     Private Sub CloseMessageBoxes(ByVal seen As HashSet(Of Form))
-        For Each box As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If box.GetType().Name = "MessageBoxForm" AndAlso seen.Add(box) Then
+        Dim forms As List(Of Form)
+        Try
+            forms = Application.OpenForms.Cast(Of Form)().ToList()
+        Catch ex As InvalidOperationException
+            Return ' changed while read: next round
+        End Try
+        For Each box As Form In forms
+            If box.GetType().Name = "MessageBoxForm" AndAlso box.IsHandleCreated AndAlso seen.Add(box) Then
                 messages.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
                 box.BeginInvoke(New MethodInvoker(AddressOf box.Close))
             End If
@@ -286,16 +325,15 @@ Public Class IUpdateTests
     End Sub
 
     ' A program folder for PathForOpen, with or without autoupdate.exe (made to skip its wait).
-    Private Function MakeProgramFolder(ByVal withAutoupdate As Boolean) As String
+    Private Sub MakeProgramFolder(ByVal withAutoupdate As Boolean)
         Dim program As String = Path.Combine(work, "program") & "/"
         Directory.CreateDirectory(program)
         If withAutoupdate Then
-            File.Copy(Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "autoupdate.exe"), program & "autoupdate.exe")
+            File.Copy(Path.Combine(binFolder, "autoupdate.exe"), program & "autoupdate.exe")
             File.WriteAllText(program & "Autoupdate.txt", "-1")
         End If
         PathForOpen = program
-        Return program
-    End Function
+    End Sub
 
     Private Shared Sub MakeZip(ByVal zipPath As String)
         Using archive As New ZipArchive(File.Create(zipPath), ZipArchiveMode.Create)

@@ -20,7 +20,7 @@ Public Class StartTests
     Private program As Process
     Private ReadOnly messages As New List(Of String)
 
-    Public Sub New(ByVal server As DirectoryServer)
+    Public Sub New()
         Dim root As String = Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "../..")
         Directory.CreateDirectory(work)
         For Each f As String In Directory.GetFiles(Path.Combine(root, "out"))
@@ -208,7 +208,6 @@ Public Class StartTests
             Using p = Run("xdotool", "search --onlyvisible --name """ & pattern & """")
                 Dim found As String = p.StandardOutput.ReadToEnd().Split(CChar(vbLf))(0).Trim()
                 p.WaitForExit()
-                If found = "" AndAlso seconds > 0 AndAlso sw.Elapsed.TotalSeconds >= seconds Then Run("import", "-window root /tmp/startfail-" & Guid.NewGuid().ToString("N").Substring(0, 6) & ".png").WaitForExit() ' DEBUG
                 If found <> "" OrElse sw.Elapsed.TotalSeconds >= seconds Then Return found
             End Using
             Thread.Sleep(20)
