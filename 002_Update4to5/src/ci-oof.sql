@@ -14,7 +14,7 @@ CREATE TABLE Preferences (
   UseSSL BIT NOT NULL DEFAULT 0,
   Username TEXT(255),
   Quantity LONG,
-  MDate TEXT(255),
+  MDate DATETIME,
   Maintenance LONG,
   Serial TEXT(255),
   Dayfinder LONG,
@@ -55,4 +55,4 @@ CREATE TABLE ToofUsers (
 INSERT INTO Preferences (id, dbVersion, Adminpass, Name, EMail, ExchangeServer, ExchangeUser, [PassWord], Domain,
   IsExchange2007, UseSSL, Username, Quantity, MDate, Maintenance, Serial, Dayfinder, StartDayOfWeek, DaysOfWeek, SetOnly)
 VALUES (1, 1, 'admin', 'Administrator', 'admin@example.test', '127.0.0.1', 'Administrator', 'Admin#2024', 'example.test',
-  1, 0, '', 10, '01.01.2010', 1, '', 30, 0, 5, 0);
+  1, 0, '', 10, '2010-01-01', 1, '', 30, 0, 5, 0);

@@ -23,7 +23,9 @@ Public Module sevZIP
     Public Function sevZIP_CheckZipFile(ByVal zipFile As String, ByVal fileSpec As String) As Integer
         Try
             Using archive As System.IO.Compression.ZipArchive = System.IO.Compression.ZipFile.OpenRead(zipFile)
+                Dim done As Integer = 0
                 For Each entry As System.IO.Compression.ZipArchiveEntry In archive.Entries
+                    done += 1
                     If entry.Name <> "" AndAlso MatchesSpec(entry.Name, fileSpec) Then
                         Using data As System.IO.Stream = entry.Open()
                             data.CopyTo(System.IO.Stream.Null)
@@ -40,7 +42,7 @@ Public Module sevZIP
     ''' <summary>
     ''' Unpacks the entries matching fileSpec into destPath with their folders and returns how many
     ''' files were written, or -1 on an error. zipMode 2 overwrites existing files; other modes
-    ''' keep them. The name of each file goes to the text of the control whose handle is given
+    ''' keep them. The progress in percent goes to the text of the control whose handle is given
     ''' (0 for none). unzipMode and serial are taken as given: the stand-in has one unzip mode,
     ''' and the licence is checked by sevZIP_Init.
     ''' </summary>
@@ -49,14 +51,16 @@ Public Module sevZIP
         Dim count As Integer = 0
         Try
             Using archive As System.IO.Compression.ZipArchive = System.IO.Compression.ZipFile.OpenRead(zipFile)
+                Dim done As Integer = 0
                 For Each entry As System.IO.Compression.ZipArchiveEntry In archive.Entries
+                    done += 1
                     If entry.Name <> "" AndAlso MatchesSpec(entry.Name, fileSpec) Then
                         Dim target As String = System.IO.Path.Combine(destPath, entry.FullName)
                         If zipMode = 2 OrElse Not System.IO.File.Exists(target) Then
                             System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(target))
                             System.IO.Compression.ZipFileExtensions.ExtractToFile(entry, target, True)
                             count += 1
-                            If status IsNot Nothing Then status.Text = entry.FullName
+                            If status IsNot Nothing Then status.Text = CStr(done * 100 \ archive.Entries.Count)
                         End If
                     End If
                 Next
