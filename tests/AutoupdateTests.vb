@@ -40,11 +40,17 @@ Public Class AutoupdateTests
 
     ' The id of the first window (Mono gives every control one, named by its text) matching the pattern;
     ' empty when none comes within 30 seconds.
+    ' A search is repeated, as xdotool gives up when a window goes away while it searches.
     Private Function WaitWindow(pattern As String) As String
-        Using p = Run("xdotool", "search --sync --name """ & pattern & """")
-            If Not p.WaitForExit(30000) Then p.Kill()
-            Return p.StandardOutput.ReadToEnd().Split(CChar(vbLf))(0).Trim()
-        End Using
+        Dim watch = Stopwatch.StartNew()
+        Do
+            Using p = Run("xdotool", "search --name """ & pattern & """")
+                Dim found = p.StandardOutput.ReadToEnd().Split(CChar(vbLf))(0).Trim()
+                p.WaitForExit()
+                If found <> "" OrElse watch.Elapsed.TotalSeconds > 30 Then Return found
+            End Using
+            Threading.Thread.Sleep(100)
+        Loop
     End Function
 
     Private Sub PressReturn(window As String)
