@@ -15,7 +15,8 @@ Public Class DirectoryTests
     Private ReadOnly server As DirectoryServer
     Private ReadOnly log As New IO.StringWriter()
     Private ReadOnly listener As New TextWriterTraceListener(log)
-    Private ReadOnly messages As New List(Of String)
+    Private ReadOnly ui As New UiThread
+    Private ReadOnly messages As List(Of String) = ui.Messages
 
     Public Sub New(ByVal server As DirectoryServer)
         Me.server = server
@@ -202,7 +203,7 @@ Public Class DirectoryTests
 
     ' The login dialog's own OK handler, on a UI thread whose message boxes are recorded and closed.
     Private Function LogIn(ByVal name As String, ByVal password As String) As Boolean
-        OnUiThread(
+        ui.Run(
             Sub()
                 Using f As New frmLogin
                     f.txtUserName.Text = name
@@ -221,36 +222,6 @@ Public Class DirectoryTests
     Private Shared Function Logins(ByVal users As IEnumerable) As String()
         Return users.Cast(Of User)().Select(Function(u) u.Login).ToArray()
     End Function
-
-    Private Sub OnUiThread(ByVal body As Action)
-        Dim failure As Exception = Nothing
-        Dim t As New Thread(
-            Sub()
-                Try
-                    Using timer As New System.Windows.Forms.Timer With {.Interval = 50}
-                        AddHandler timer.Tick, AddressOf CloseMessageBoxes
-                        timer.Start()
-                        body()
-                    End Using
-                Catch ex As Exception
-                    failure = ex
-                End Try
-            End Sub)
-        t.SetApartmentState(ApartmentState.STA)
-        t.Start()
-        t.Join()
-        If failure IsNot Nothing Then ExceptionDispatchInfo.Capture(failure).Throw()
-    End Sub
-
-    ' Mono's message box is a form of its own keeping its text in msgbox_text.
-    Private Sub CloseMessageBoxes(ByVal sender As Object, ByVal e As EventArgs)
-        For Each box As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If box.GetType().Name = "MessageBoxForm" AndAlso box.Visible Then
-                messages.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
-                box.Close()
-            End If
-        Next
-    End Sub
 
     Private Shared Sub Sqlite(ByVal db As String, ByVal sql As String)
         Dim start As New ProcessStartInfo("sqlite3", """" & db & """") With {.UseShellExecute = False, .RedirectStandardInput = True}

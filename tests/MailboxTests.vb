@@ -18,7 +18,8 @@ Public Class MailboxTests
     Private ReadOnly store As String = Path.Combine(Path.GetTempPath(), "mbx-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly log As New IO.StringWriter()
     Private ReadOnly listener As New TextWriterTraceListener(log)
-    Private ReadOnly messages As New List(Of String)
+    Private ReadOnly ui As New UiThread
+    Private ReadOnly messages As List(Of String) = ui.Messages
 
     Public Sub New(ByVal server As DirectoryServer)
         Environment.SetEnvironmentVariable("EXCHANGE_STUB_DIR", store)
@@ -143,8 +144,8 @@ Public Class MailboxTests
         Assert.Equal("Anna", a.givenName)
         Assert.False(String.IsNullOrEmpty(a.ExchangeID))
 
-        OnUiThread(Sub() Assert.False(CheckSettings("Administrator", "Admin#2024", "example.test", "", False)))
-        OnUiThread(Sub() Assert.False(CheckSettings("Administrator", "Admin#2024", "example.test", Bernd, False)))
+        ui.Run(Sub() Assert.False(CheckSettings("Administrator", "Admin#2024", "example.test", "", False)))
+        ui.Run(Sub() Assert.False(CheckSettings("Administrator", "Admin#2024", "example.test", Bernd, False)))
         Assert.Equal({"E-Mail Adresse muss angegeben werden.", "Nicht für diesen Kontext"}, messages)
 
         WorkModeEWSOnly = True
@@ -207,7 +208,7 @@ Public Class MailboxTests
         cWS = New clsWebService("Administrator", "Admin#2024", "example.test", False)
         cWS.InitSession2010(Anna)
         Dim res As New UserResource(New User("aberg") With {.Mail = Anna})
-        OnUiThread(Sub() res.DateToPublicFolder2010("41", #3/2/2026#, #3/4/2026#, "Urlaub", True))
+        ui.Run(Sub() res.DateToPublicFolder2010("41", #3/2/2026#, #3/4/2026#, "Urlaub", True))
         Assert.Equal({"Public Folder 2010 not found"}, messages)
 
         Dim setup As New Service("http://127.0.0.1/ews/Exchange.asmx", New NetworkCredential("Administrator", "Admin#2024", "example.test"))
@@ -242,37 +243,6 @@ Public Class MailboxTests
         Assert.Single(setup.FindItem(New StandardFolderId(StandardFolder.Calendar, New Mailbox(Anna))).Items)
         res.DateKillInLocalFolder2010("", New UserPropertiesInfo With {.Id = 44})
         Assert.Empty(setup.FindItem(New StandardFolderId(StandardFolder.Calendar, New Mailbox(Anna))).Items)
-    End Sub
-
-    ' Runs body on a UI thread whose message boxes are recorded and closed.
-    Private Sub OnUiThread(ByVal body As Action)
-        Dim failure As Exception = Nothing
-        Dim t As New Thread(
-            Sub()
-                Try
-                    Using timer As New System.Windows.Forms.Timer With {.Interval = 50}
-                        AddHandler timer.Tick, AddressOf CloseMessageBoxes
-                        timer.Start()
-                        body()
-                    End Using
-                Catch ex As Exception
-                    failure = ex
-                End Try
-            End Sub)
-        t.SetApartmentState(ApartmentState.STA)
-        t.Start()
-        t.Join()
-        If failure IsNot Nothing Then ExceptionDispatchInfo.Capture(failure).Throw()
-    End Sub
-
-    ' Mono's message box is a form of its own keeping its text in msgbox_text.
-    Private Sub CloseMessageBoxes(ByVal sender As Object, ByVal e As EventArgs)
-        For Each box As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().ToList()
-            If box.GetType().Name = "MessageBoxForm" AndAlso box.Visible Then
-                messages.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
-                box.Close()
-            End If
-        Next
     End Sub
 
 End Class

@@ -18,7 +18,8 @@ Public Class StartTests
     Private ReadOnly xvfb As Process
     Private ReadOnly display As String
     Private program As Process
-    Private ReadOnly messages As New List(Of String)
+    Private ReadOnly ui As New UiThread
+    Private ReadOnly messages As List(Of String) = ui.Messages
 
     Public Sub New()
         Dim root As String = Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "../..")
@@ -79,7 +80,7 @@ Public Class StartTests
         ' The password tries, each once the window has answered the one before.
         Dim tries As New Queue(Of String)({"wrong", "admin"})
         Dim busy, stillShown As Boolean
-        OnUiThread(
+        ui.Run(
             Sub()
                 Using f As New frmLogin
                     f.Init()
@@ -245,36 +246,6 @@ Public Class StartTests
             Return r.ReadToEnd()
         End Using
     End Function
-
-    Private Sub OnUiThread(ByVal body As Action)
-        Dim failure As Exception = Nothing
-        Dim t As New Thread(
-            Sub()
-                Try
-                    Using timer As New System.Windows.Forms.Timer With {.Interval = 50}
-                        AddHandler timer.Tick, AddressOf CloseMessageBoxes
-                        timer.Start()
-                        body()
-                    End Using
-                Catch ex As Exception
-                    failure = ex
-                End Try
-            End Sub)
-        t.SetApartmentState(ApartmentState.STA)
-        t.Start()
-        t.Join()
-        If failure IsNot Nothing Then ExceptionDispatchInfo.Capture(failure).Throw()
-    End Sub
-
-    ' Mono's message box is a form of its own keeping its text in msgbox_text.
-    Private Sub CloseMessageBoxes(ByVal sender As Object, ByVal e As EventArgs)
-        For Each box As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If box.GetType().Name = "MessageBoxForm" AndAlso box.Visible Then
-                messages.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
-                box.Close()
-            End If
-        Next
-    End Sub
 
     Private Function Sqlite(ByVal sql As String) As String
         Dim start As New ProcessStartInfo("sqlite3", """" & work & "ci-oof.mdb""") With {
