@@ -41,7 +41,7 @@ Public Class DirectoryTests
     End Sub
 
     <Fact>
-    Public Sub Login_RightPasswordAndRowOpens_NoRowRefused_WrongPasswordWarned()
+    Public Sub Login_RightPasswordAndRowOpens_AnyCase_NoRowRefused_WrongPasswordWarned()
         Dim folder As String = Path.Combine(Path.GetTempPath(), "dir-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Try
@@ -61,6 +61,10 @@ Public Class DirectoryTests
             Assert.False(bnViewShowFwdPnl)
             Assert.True(bnViewShowDateBtn)
             Assert.Equal("Sales Team", StrShowOnlyThisGrp)
+
+            ' The directory takes the name in any case; the Users row is found as Jet finds it.
+            Assert.True(LogIn("ABERG", "Anna#2024"))
+            Assert.True(CheckNormalUser(strLoggedInUser))
 
             Assert.True(LogIn("bvogel", "Bernd#2024"))
             Assert.False(CheckNormalUser("bvogel"))

@@ -1,22 +1,23 @@
 -- The settings database at version 1. The program lifts it to the current version on start
 -- (OofDb.MakeDataBaseUpdate). Make it beside Update4to5.exe with: sqlite3 ci-oof.mdb < ci-oof.sql
+-- Text columns compare without regard to case (COLLATE NOCASE), as Jet does.
 CREATE TABLE Preferences (
   id INTEGER PRIMARY KEY,
   dbVersion LONG,
-  Adminpass TEXT(255),
-  Name TEXT(255),
-  EMail TEXT(255),
-  ExchangeServer TEXT(255),
-  ExchangeUser TEXT(255),
-  [PassWord] TEXT(255),
-  Domain TEXT(255),
+  Adminpass TEXT(255) COLLATE NOCASE,
+  Name TEXT(255) COLLATE NOCASE,
+  EMail TEXT(255) COLLATE NOCASE,
+  ExchangeServer TEXT(255) COLLATE NOCASE,
+  ExchangeUser TEXT(255) COLLATE NOCASE,
+  [PassWord] TEXT(255) COLLATE NOCASE,
+  Domain TEXT(255) COLLATE NOCASE,
   IsExchange2007 BIT NOT NULL DEFAULT 0,
   UseSSL BIT NOT NULL DEFAULT 0,
-  Username TEXT(255),
+  Username TEXT(255) COLLATE NOCASE,
   Quantity LONG,
   MDate DATETIME,
   Maintenance LONG,
-  Serial TEXT(255),
+  Serial TEXT(255) COLLATE NOCASE,
   Dayfinder LONG,
   StartDayOfWeek LONG,
   DaysOfWeek LONG,
@@ -25,30 +26,30 @@ CREATE TABLE Preferences (
 
 CREATE TABLE Users (
   id INTEGER PRIMARY KEY,
-  UserName TEXT(255),
-  Language TEXT(255)
+  UserName TEXT(255) COLLATE NOCASE,
+  Language TEXT(255) COLLATE NOCASE
 );
 
 CREATE TABLE UserProperties (
   id INTEGER PRIMARY KEY,
-  sAMAccountName TEXT(255),
+  sAMAccountName TEXT(255) COLLATE NOCASE,
   cioofFrom DATETIME,
   cioofTo DATETIME,
-  Forward TEXT(255),
+  Forward TEXT(255) COLLATE NOCASE,
   ToMeToo BIT NOT NULL DEFAULT 0,
-  Notes TEXT(255)
+  Notes TEXT(255) COLLATE NOCASE
 );
 
 CREATE TABLE Groups (
   id INTEGER PRIMARY KEY,
-  Groupname TEXT(255),
-  OOFTemplate TEXT(255),
+  Groupname TEXT(255) COLLATE NOCASE,
+  OOFTemplate TEXT(255) COLLATE NOCASE,
   Priority LONG
 );
 
 CREATE TABLE ToofUsers (
   id INTEGER PRIMARY KEY,
-  Users TEXT(255)
+  Users TEXT(255) COLLATE NOCASE
 );
 
 -- Version 1 kept both passwords in plain text; the update encrypts them.

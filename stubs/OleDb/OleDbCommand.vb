@@ -74,10 +74,13 @@ Namespace Global.System.Data.OleDb
         End Function
 
         ''' <summary>
-        ''' Jet fills a new Yes/No column with No and never holds Null in it; Jet's ADD PRIMARY KEY,
-        ''' "DELETE * FROM" and @@IDENTITY have no SQLite syntax.
+        ''' Jet fills a new Yes/No column with No and never holds Null in it; Jet compares text without
+        ''' regard to case; Jet's ADD PRIMARY KEY, "DELETE * FROM" and @@IDENTITY have no SQLite syntax.
         ''' </summary>
         Private Shared Function ToSqlite(ByVal sql As String) As String
+            If Regex.IsMatch(sql, "^\s*(CREATE|ALTER)\s+TABLE\b", RegexOptions.IgnoreCase) Then
+                sql = Regex.Replace(sql, "\b(TEXT|MEMO)\b(\s*\(\d+\))?", "$0 COLLATE NOCASE", RegexOptions.IgnoreCase)
+            End If
             If Regex.IsMatch(sql, "^\s*ALTER\s+TABLE\s+.+\s+ADD\s+(COLUMN\s+)?\S+\s+BIT\s*$", RegexOptions.IgnoreCase) Then
                 Return sql & " NOT NULL DEFAULT 0"
             End If
