@@ -23,7 +23,7 @@ Module startmod
         End Try
 
 
-        If cargs.Length < 2 Then
+        If cargs.Length < 3 Then
             MessageBox.Show("Parameter ertwaret: von, nach [,zu startende Anwendung]" & Environment.NewLine & Environment.NewLine & "In der Datei autoupdate.txt kann der Wert für Delay erhöht werden. Standard = 10 sec", "Acme Updater - ERROR - Build: " & My.Application.Info.Version.ToString, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         Else
             Dim Startanwendung As String = String.Empty
