@@ -209,9 +209,11 @@ Public Class ADController
         Try
             TraceUtils.WriteLine(String.Format("{0} Start Find Domain Controller", DateTime.Now))
             Dim DomControl As System.DirectoryServices.ActiveDirectory.DomainController
-            DomControl = domain.FindDomainController(SiteName, System.DirectoryServices.ActiveDirectory.LocatorOptions.WriteableRequired)
-            If Not DomControl Is Nothing Then
-                DomainController = DomControl.Name
+            If Not String.IsNullOrEmpty(SiteName) Then
+                DomControl = domain.FindDomainController(SiteName, System.DirectoryServices.ActiveDirectory.LocatorOptions.WriteableRequired)
+                If Not DomControl Is Nothing Then
+                    DomainController = DomControl.Name
+                End If
             End If
             ' The second search drops the site, so a writable controller in another site is
             ' accepted.
@@ -243,8 +245,8 @@ Public Class ADController
             domainSplit(dn) = "DC=" + domainSplit(dn)
         Next
         Dim psDomainDN As String = String.Join(",", domainSplit)
-        ' Discovery only runs when no controller is passed in. An explicit controller skips the
-        ' RootDSE read, so _domainConfigurationPath then keeps whatever value it already had.
+        ' Discovery only runs when no controller is passed in. An explicit controller skips
+        ' discovery, and only its RootDSE is read for the naming contexts.
         If String.IsNullOrEmpty(adController) Then
             Try
                 ' The INI value only seeds LastSucessFullADController while it is still empty. A
@@ -427,6 +429,15 @@ Public Class ADController
                     'silent discarded
                 End Try
             End Try
+        Else
+            'get the parameters in domainconfigurationpath & domainrootpath
+            Using tmpADEntry As New DirectoryEntry("LDAP://" + adController + "/RootDSE", _userName, _password)
+                tmpADEntry.RefreshCache()
+                _domainConfigurationPath = tmpADEntry.Properties("configurationNamingContext")(0).ToString()
+                TraceUtils.WriteLine("domainConfigurationPath: " & _domainConfigurationPath)
+                _domainRootPath = tmpADEntry.Properties("defaultNamingContext")(0).ToString()
+                TraceUtils.WriteLine("domainRootPath: " & _domainRootPath)
+            End Using
         End If
 
         ' This runs whether or not any controller was found.
@@ -435,7 +446,9 @@ Public Class ADController
             Application.DoEvents()
         End If
 
-        TraceUtils.WriteLine("ADC Init - Active Directory root..." & _rootADEntry.Path)
+        If Not _rootADEntry Is Nothing Then
+            TraceUtils.WriteLine("ADC Init - Active Directory root..." & _rootADEntry.Path)
+        End If
         _adController = adController
         TraceUtils.WriteLine("ADC Init - ADCONTROLLER..." & adController)
         Try
@@ -525,7 +538,9 @@ Public Class ADController
         TraceUtils.WriteLine(String.Format("GetAllUsers - Found {0} entries", searchResults.Count))
         If searchResults.Count > 0 Then
             For Each searchResult As SearchResult In searchResults
-                Dim user As User = FetchTheUser(searchResult.GetDirectoryEntry())
+                Dim userEntry As DirectoryEntry = searchResult.GetDirectoryEntry()
+                Dim user As User = FetchTheUser(userEntry)
+                userEntry.Dispose()
                 Dim addUser As Boolean = True
                 ' These prefixes mark Exchange system, health, discovery, federation and migration
                 ' mailboxes. They are compared in lower case, so their case does not matter.
@@ -546,6 +561,7 @@ Public Class ADController
                 End If
             Next
         End If
+        searchResults.Dispose()
         ldapPath.Close()
         Return result
     End Function
@@ -1181,13 +1197,13 @@ Public Class ADController
         Dim filter As String = "(|"
         Dim strLine As String
 
-        For Each strLine In _homeMDB
+        For Each strLine In If(_homeMDB, New Specialized.StringCollection())
             filter = filter + "(homeMDB=" + strLine + ")"
         Next
         filter = filter & ")"
         filter = "(homemdb=*)"
 
-        myDirectorySearcher.Filter = "(&(objectClass=user)(objectCategory=person)(memberOf=" & group.DistinguishedName & ")" + filter + ")"
+        myDirectorySearcher.Filter = "(&(objectClass=user)(objectCategory=person)(memberOf=" & EscapeLdapFilterValue(group.DistinguishedName) & ")" + filter + ")"
         TraceUtils.WriteLine("Search filter: {0}", myDirectorySearcher.Filter)
         myDirectorySearcher.SearchScope = SearchScope.Subtree
         Dim searchResults As SearchResultCollection = myDirectorySearcher.FindAll()
@@ -1554,7 +1570,7 @@ Public Class ADController
             Next
         Catch ex As Exception
         Finally
-            searcher.Dispose()
+            If Not searcher Is Nothing Then searcher.Dispose()
         End Try
         Return tmpMemberOf
     End Function
@@ -1591,7 +1607,7 @@ Public Class ADController
             TraceUtils.WriteLine("MBox GetAllGroupsAsList")
             MessageBox.Show(ex.ToString)
         Finally
-            searcher.Dispose()
+            If Not searcher Is Nothing Then searcher.Dispose()
         End Try
         Return tmpAllGroups
     End Function
@@ -1677,7 +1693,9 @@ Public Class ADController
                     If user.UserPrincipalName.ToLower.StartsWith("Migration.".ToLower) Then addUser = False
                     If String.Compare(user.xData(cSettings.xtensionAttribut), "-", True) = 0 Then addUser = False
                     If String.Compare(user.xData(cSettings.xtensionAttribut), "+", True) = 0 Then addUser = True
-                    result.Add(user)
+                    If addUser Then
+                        result.Add(user)
+                    End If
                 Next
             End If
             ldapPath.Close()
@@ -1764,7 +1782,9 @@ Public Class ADController
                 If String.Compare(user.xData(cSettings.xtensionAttribut), "-", True) = 0 Then addUser = False
                 If String.Compare(user.xData(cSettings.xtensionAttribut), "+", True) = 0 Then addUser = True
 
-                result.Add(user)
+                If addUser Then
+                    result.Add(user)
+                End If
             Next
         End If
         ldapPath.Close()
