@@ -563,6 +563,7 @@ Module OofDb
 
                     Catch ex As Exception
                         TraceUtils.WriteLine("ERROR MBox MakeDataBaseUpdate oofdb 18a: " & ex.ToString)
+                        If oleReader IsNot Nothing AndAlso Not oleReader.IsClosed Then oleReader.Close()
                     End Try
 
                     oleQuery.CommandText = "Update Preferences Set dbVersion= 18 WHERE id = 1"
@@ -629,6 +630,7 @@ Module OofDb
 
                     Catch ex As Exception
                         TraceUtils.WriteLine("ERROR MBox MakeDataBaseUpdate oofdb 19a: " & ex.ToString)
+                        If oleReader IsNot Nothing AndAlso Not oleReader.IsClosed Then oleReader.Close()
                     End Try
 
                     oleQuery.CommandText = "Update Preferences Set dbVersion= 19 WHERE id = 1"

@@ -37,6 +37,12 @@ Namespace Global.System.Data.OleDb
             Return _reader.GetBoolean(ordinal)
         End Function
 
+        Public ReadOnly Property IsClosed() As Boolean
+            Get
+                Return _reader.IsClosed
+            End Get
+        End Property
+
         Public Sub Close()
             _reader.Close()
             _command.Dispose()
