@@ -844,11 +844,13 @@ Public Class User
     End Function
 
     ''' <summary>
-    ''' Compares by SID only, through late binding on obj, so obj must expose an ObjectSid member.
+    ''' Compares by SID only; Nothing or an object that is not a User gives False.
     ''' Two users that still hold the empty SID from the constructor count as equal.
     ''' </summary>
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
-        Return _objectSid = obj.ObjectSid
+        Dim other As User = TryCast(obj, User)
+        If other Is Nothing Then Return False
+        Return _objectSid = other.ObjectSid
     End Function
 
     Public Property whenCreated() As DateTime
