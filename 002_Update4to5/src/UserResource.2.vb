@@ -35,7 +35,7 @@ Partial Public Class UserResource
     Public Sub ResetOOF()
         'Anderung 29.04.2013
         Dim oofSettings As Independentsoft.Exchange.OutOfOffice = Me.GetOofSettings(False)
-        If oofSettings.State = Independentsoft.Exchange.OutOfOfficeState.Enabled Then
+        If oofSettings IsNot Nothing AndAlso oofSettings.State = Independentsoft.Exchange.OutOfOfficeState.Enabled Then
             oofSettings.State = Independentsoft.Exchange.OutOfOfficeState.Disabled
             SetOofSettings(oofSettings)
             oofSettings.State = Independentsoft.Exchange.OutOfOfficeState.Enabled
@@ -135,10 +135,10 @@ Partial Public Class UserResource
             'Die Nachrichten aufbereiten:
             'außen
             Dim SpecialFont As String = String.Empty
-            ' Example: face Arial and size 2 give "<font face=Arial size= 2>". The matching
+            ' Example: face Arial and size 2 give "<font face="Arial" size= 2>". The matching
             ' "</font>" is added in GetOofMessageHtmlRepresentation.
             If (String.IsNullOrEmpty(myFontFace) = False) Then
-                SpecialFont = "<font face=" & myFontFace
+                SpecialFont = "<font face=""" & myFontFace & """"
                 If (String.IsNullOrEmpty(myFontSize) = False) Then SpecialFont = SpecialFont & " size= " & myFontSize
                 SpecialFont = SpecialFont & ">"
             End If
@@ -185,7 +185,7 @@ Partial Public Class UserResource
                     ret_ex = True
                 End If
                 If ret_ex = False Then
-                    If oofSettings.InternalReply.Message.ToLower.IndexOf("<div>") > -1 Then ret_ex = True
+                    If oofSettings.ExternalReply.Message.ToLower.IndexOf("<div>") > -1 Then ret_ex = True
                 End If
                 If oofSettings.InternalReply.Message.ToLower.IndexOf("<body") > -1 Then
                     ret_int = True
