@@ -200,7 +200,7 @@ Public Class UserResource
                 End If
 
                 If hasBodyTag = False Then
-                    If oofSettings.InternalReply.Message.ToLower.IndexOf("<div>") > -1 Then
+                    If oofSettings.ExternalReply.Message.ToLower.IndexOf("<div>") > -1 Then
                         hasBodyTag = True
                     End If
                 End If
@@ -243,6 +243,7 @@ Public Class UserResource
                 cWS.WebServiceSet(Me.User, settings)
             Catch exWebServiceSetOofSettings As Exception
                 TraceUtils.WriteLine("ERROR SetOofSettings - 8: {0}", exWebServiceSetOofSettings.ToString)
+                Throw
             End Try
             '-----------------------------------------------------------------
             TraceUtils.WriteLine("SetOofSettings - 9")
@@ -737,6 +738,7 @@ Public Class UserResource
     Public Sub ResetOoFRules()
         Dim xxx As String
         xxx = Path.GetTempFileName
+        File.Delete(xxx)
 
         'MYNEW
         Dim poTimeConstraint As New Dictionary(Of String, String)
