@@ -131,6 +131,13 @@ Partial Public Class clsReplacement
                 buffer = Replace(buffer, "@@postOfficeBox", _user.postOfficeBox)
                 buffer = Replace(buffer, "##postOfficeBox", _user.postOfficeBox)
 
+                If _user.logonWorkstations = "" Then
+                    buffer = Replace(buffer, "@@logonWorkstations ", _user.logonWorkstations)
+                    buffer = ReplaceInTXT(buffer, "##logonWorkstations")
+                End If
+                buffer = Replace(buffer, "@@logonWorkstations", _user.logonWorkstations)
+                buffer = Replace(buffer, "##logonWorkstations", _user.logonWorkstations)
+
                 If _user.l = "" Then
                     buffer = Replace(buffer, "@@l ", _user.l)
                     buffer = ReplaceInTXT(buffer, "##l")
@@ -172,13 +179,6 @@ Partial Public Class clsReplacement
                 End If
                 buffer = Replace(buffer, "@@sAMAccountName", _user.Login)
                 buffer = Replace(buffer, "##sAMAccountName", _user.Login)
-
-                If _user.logonWorkstations = "" Then
-                    buffer = Replace(buffer, "@@logonWorkstations ", _user.logonWorkstations)
-                    buffer = ReplaceInTXT(buffer, "##logonWorkstations")
-                End If
-                buffer = Replace(buffer, "@@logonWorkstations", _user.logonWorkstations)
-                buffer = Replace(buffer, "##logonWorkstations", _user.logonWorkstations)
 
                 If _user.profilePath = "" Then
                     buffer = Replace(buffer, "@@profilePath ", _user.profilePath)
@@ -608,10 +608,10 @@ Partial Public Class clsReplacement
                 buffer = Replace(buffer, "##oofforwardfacsimileTelephoneNumber", _user.AltRecipientfacsimileTelephoneNumber)
 
 
-                ' Same empty-value pattern, except the "##" token here is passed to ReplaceInHTM.
+                ' Same empty-value pattern.
                 If _user.AltRecipienthomePhone = "" Then
                     buffer = Replace(buffer, "@@oofforwardhomePhone ", _user.AltRecipienthomePhone)
-                    buffer = ReplaceInHTM(buffer, "##oofforwardhomePhone")
+                    buffer = ReplaceInTXT(buffer, "##oofforwardhomePhone")
                 End If
                 buffer = Replace(buffer, "@@oofforwardhomePhone", _user.AltRecipienthomePhone)
                 buffer = Replace(buffer, "##oofforwardhomePhone", _user.AltRecipienthomePhone)
