@@ -5,7 +5,8 @@ Partial Public Class clsReplacement
             ' Each pass cuts the whole line of the first match, until none remain.
             While InStr(str_Source, str_Var) > 0
                 Dim i As Integer = (InStr(str_Source, str_Var) - 1)
-                Dim ir As Integer = InStr(i, str_Source, vbCrLf)
+                Dim ir As Integer = InStr(i + 1, str_Source, vbCrLf)
+                If ir = 0 Then ir = Len(str_Source) + 1
                 Dim s As String = str_Source
                 str_Source = Microsoft.VisualBasic.Left(s, i)
                 Dim str_r As String = StrReverse(str_Source)
