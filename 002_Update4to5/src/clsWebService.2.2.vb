@@ -253,7 +253,7 @@ Partial Public Class clsWebService
 
         For Each timeZone As TimeZoneDefinition In response.TimeZoneDefinitions
 
-            If timeZone.Name.IndexOf(name) > 0 Then
+            If timeZone.Name.IndexOf(name) > -1 Then
 
                 Return timeZone
 
@@ -405,11 +405,13 @@ Partial Public Class clsWebService
                 Dim pageView As New IndexedPageView(pagingOffset, IndexBasePoint.BeginningOfTheView, 100)
 
                 findItemResponse = myServiceService.FindItem(folderService, AppointmentPropertyPath.AllPropertyPaths, f, pageView)
+                Dim deletedCount As Integer = 0
                 For h As Integer = 0 To findItemResponse.Items.Count - 1
 
                     If TypeOf findItemResponse.Items(h) Is Contact Then
 
                         myServiceService.DeleteItem(findItemResponse.Items(h).ItemId, DeleteType.HardDelete)
+                        deletedCount = deletedCount + 1
 
                     End If
 
@@ -421,7 +423,7 @@ Partial Public Class clsWebService
                 If findItemResponse.IndexedPagingOffset >= findItemResponse.TotalItemsInView Then
                     Exit While
                 End If
-                pagingOffset = findItemResponse.IndexedPagingOffset
+                pagingOffset = findItemResponse.IndexedPagingOffset - deletedCount
                 RaiseEvent BgwInfo(findItemResponse.IndexedPagingOffset, findItemResponse.TotalItemsInView)
             End While
 
@@ -566,7 +568,7 @@ Partial Public Class clsWebService
     ''' <summary>
     ''' Deletes every template on the service before uploading, so an empty folder leaves no
     ''' templates at all. A missing folder only shows a warning and leaves the existing templates
-    ''' untouched. Exceptions are only logged.
+    ''' untouched. Exceptions are logged and False is returned.
     ''' </summary>
     Public Function Service_Template_Upload_All() As Boolean
         Try
@@ -601,8 +603,11 @@ Partial Public Class clsWebService
                 MessageBox.Show("Templatepath not exist: " & FolderName, ReturnLanguageString("ErrorInfo"), MessageBoxButtons.OK, MessageBoxIcon.Warning)
             End If
 
+            Return True
+
         Catch ex As Exception
             If DebugMode Then TraceUtils.WriteLine("ERROR Exception in Delete DEBUG-Files: " + ex.ToString)
+            Return False
         End Try
     End Function
 
