@@ -338,7 +338,7 @@ Partial Public Class clsWebService
         Dim response As GetServerTimeZonesResponse = service.GetServerTimeZones()
 
         For Each timeZone As TimeZoneDefinition In response.TimeZoneDefinitions
-            If timeZone.Name.IndexOf(name) > 0 Then
+            If timeZone.Name.IndexOf(name) >= 0 Then
                 Return timeZone
             End If
         Next
@@ -492,24 +492,26 @@ Partial Public Class clsWebService
 
             Do
                 ' The folder is read in pages of 100, starting at the offset returned by the
-                ' previous page.
+                ' previous page less the items deleted from it.
                 Dim view As IndexedPageView = New IndexedPageView(IndexedOffset, IndexBasePoint.Beginning, 100)
                 findResponse = myServiceService.FindItem(folder,
                                                          Independentsoft.Exchange.AppointmentPropertyPath.AllPropertyPaths,
                                                          condition,
                                                          view)
 
+                Dim deletedCount As Integer = 0
                 For i As Integer = 0 To findResponse.Items.Count - 1
                     ' Only contacts are deleted. Any other item type that matches is skipped.
                     If TypeOf (findResponse.Items(i)) Is Independentsoft.Exchange.Contact Then
                         Dim response As Response = myServiceService.DeleteItem(findResponse.Items(i).ItemId, DeleteType.HardDelete)
+                        deletedCount += 1
                     End If
                 Next
                 'Exit the loop if we have processed all items...
                 If findResponse.IndexedPagingOffset < findResponse.TotalItemsInView Then
                     ' The loop condition below is never true, so the loop ends only when the
                     ' offset reaches the total or an error occurs.
-                    IndexedOffset = findResponse.IndexedPagingOffset
+                    IndexedOffset = findResponse.IndexedPagingOffset - deletedCount
                     ' Progress is reported as the current offset out of the total items in the
                     ' view.
                     RaiseEvent BgwInfo(findResponse.IndexedPagingOffset, findResponse.TotalItemsInView)
