@@ -32,19 +32,24 @@ Partial Public Class clsWebService
             Do
                 Dim view As New IndexedPageView(offset, IndexBasePoint.Beginning, 100)
                 Dim find_app As FindItemResponse = myServiceService.FindItem(folderId, AppointmentPropertyPath.AllPropertyPaths, condition_sub_del, view)
+                Dim iDeleted As Integer = 0
                 For i As Integer = 0 To find_app.Items.Count - 1
                     contact = TryCast(find_app.Items(i), Contact)
-
+                    If contact IsNot Nothing Then
+                        myServiceService.DeleteItem(contact.ItemId, DeleteType.HardDelete)
+                        iDeleted += 1
+                    End If
                 Next
 
                 ' Each request fetches up to 100 items starting at offset, and the loop stops once
-                ' the returned offset reaches the total. With 250 matches, pages start at 0, 100
-                ' and 200, and BgwInfo reports 100/250 and 200/250. A single page raises no
+                ' the returned offset reaches the total. Matches found are deleted, so the next
+                ' offset is reduced by the number removed. With 250 matches, every page starts at
+                ' 0, and BgwInfo reports 100/250 and 100/150. A single page raises no
                 ' progress event.
                 If find_app.IndexedPagingOffset >= find_app.TotalItemsInView Then
                     Exit Do
                 Else
-                    offset = find_app.IndexedPagingOffset
+                    offset = find_app.IndexedPagingOffset - iDeleted
                     RaiseEvent BgwInfo(find_app.IndexedPagingOffset, find_app.TotalItemsInView)
                 End If
             Loop
@@ -102,18 +107,18 @@ Partial Public Class clsWebService
                 If TypeOf response.Items(i) Is Contact Then
                     Dim contact As Contact = myServiceService.GetContact(response.Items(i).ItemId)
                     ' Returns the plain-text body of the first matching contact, although Create
-                    ' stores the content as an HTML body. With no match, or after a logged
-                    ' ServiceRequestException or WebException, the function returns Nothing.
+                    ' stores the content as an HTML body. With no match the function returns
+                    ' Nothing; a ServiceRequestException or WebException is logged and rethrown.
                     Return contact.BodyPlainText
                 End If
             Next
         Catch ex2 As ServiceRequestException
             Console.WriteLine("Error: " + ex2.Message)
             Console.WriteLine("Error: " + ex2.XmlMessage)
-            Console.Read()
+            Throw New Exception(ex2.Message.ToString)
         Catch ex1 As WebException
             Console.WriteLine("Error: " + ex1.Message)
-            Console.Read()
+            Throw New Exception(ex1.Message.ToString)
         End Try
     End Function
     Public Function Service_Template_Delete_Single(ByVal tName As String) As Boolean
@@ -140,6 +145,7 @@ Partial Public Class clsWebService
             Do
                 Dim view As New IndexedPageView(offset, IndexBasePoint.Beginning, 100)
                 Dim find_del_app As FindItemResponse = myServiceService.FindItem(folderId, AppointmentPropertyPath.AllPropertyPaths, condition_sub_del, view)
+                Dim iDeleted As Integer = 0
                 For i As Integer = 0 To find_del_app.Items.Count - 1
                     If TypeOf find_del_app.Items(i) Is Contact Then
                         ' HardDelete removes the item permanently instead of moving it to Deleted
@@ -147,6 +153,7 @@ Partial Public Class clsWebService
                         ' matching contact was found.
                         myServiceService.DeleteItem(find_del_app.Items(i).ItemId, DeleteType.HardDelete)
                         bres = True
+                        iDeleted += 1
                     End If
 
                 Next
@@ -154,7 +161,7 @@ Partial Public Class clsWebService
                 If find_del_app.IndexedPagingOffset >= find_del_app.TotalItemsInView Then
                     Exit Do
                 Else
-                    offset = find_del_app.IndexedPagingOffset
+                    offset = find_del_app.IndexedPagingOffset - iDeleted
                     RaiseEvent BgwInfo(find_del_app.IndexedPagingOffset, find_del_app.TotalItemsInView)
                 End If
             Loop
@@ -193,10 +200,12 @@ Partial Public Class clsWebService
             Do
                 Dim view As New IndexedPageView(offset, IndexBasePoint.Beginning, 100)
                 Dim find_del_app As FindItemResponse = myServiceService.FindItem(folderId, AppointmentPropertyPath.AllPropertyPaths, condition_sub_del, view)
+                Dim iDeleted As Integer = 0
                 For i As Integer = 0 To find_del_app.Items.Count - 1
                     If TypeOf find_del_app.Items(i) Is Contact Then
 
                         myServiceService.DeleteItem(find_del_app.Items(i).ItemId, DeleteType.HardDelete)
+                        iDeleted += 1
 
                     End If
 
@@ -205,7 +214,7 @@ Partial Public Class clsWebService
                 If find_del_app.IndexedPagingOffset >= find_del_app.TotalItemsInView Then
                     Exit Do
                 Else
-                    offset = find_del_app.IndexedPagingOffset
+                    offset = find_del_app.IndexedPagingOffset - iDeleted
                     RaiseEvent BgwInfo(find_del_app.IndexedPagingOffset, find_del_app.TotalItemsInView)
                 End If
             Loop
@@ -272,12 +281,13 @@ Partial Public Class clsWebService
         Try
             If DebugMode Then : TraceUtils.WriteLine("UploadTemplates") : End If
             ' Runs delete then create, and Service_Group_Create deletes again before writing.
-            ' Failures are traced only in DebugMode and never reach the caller.
+            ' Failures are traced only in DebugMode and reach the caller as False.
             Service_Group_Delete()
-            Service_Group_Create(groups)
+            Return Service_Group_Create(groups)
         Catch ex As Exception
 
             If DebugMode Then : TraceUtils.WriteLine("ERROR Exception in Delete DEBUG-Files: " & ex.ToString) : End If
+            Return False
 
         End Try
 
@@ -378,8 +388,8 @@ Partial Public Class clsWebService
                 If TypeOf response.Items(i) Is Contact Then
                     Dim contact As Contact = myServiceService.GetContact(response.Items(i).ItemId)
                     ' list is replaced for each matching contact, so with several groups contacts
-                    ' the last one found wins. With none, an empty list is returned, and after a
-                    ' logged service or web error, Nothing.
+                    ' the last one found wins. With none, an empty list is returned, and a
+                    ' service or web error is logged and rethrown.
                     list = xmlService_XmlToGroups(contact.BodyPlainText)
                 End If
             Next
@@ -387,10 +397,10 @@ Partial Public Class clsWebService
         Catch ex2 As ServiceRequestException
             Console.WriteLine("Error: " & ex2.Message)
             Console.WriteLine("Error: " & ex2.XmlMessage)
-            Console.Read()
+            Throw New Exception(ex2.Message.ToString)
         Catch ex1 As WebException
             Console.WriteLine("Error: " & ex1.Message)
-            Console.Read()
+            Throw New Exception(ex1.Message.ToString)
         End Try
 
     End Function
@@ -529,7 +539,7 @@ Partial Public Class clsWebService
                 If TypeOf response.Items(i) Is Contact Then
                     Dim contact As Contact = myServiceService.GetContact(response.Items(i).ItemId)
                     ' As with groups, the last match wins, an empty list comes back when nothing
-                    ' matches, and Nothing comes back after a logged service or web error.
+                    ' matches, and a service or web error is logged and rethrown.
                     list = xmlService_XmlToOofUsers(contact.BodyPlainText)
                 End If
             Next
@@ -537,10 +547,10 @@ Partial Public Class clsWebService
         Catch ex2 As ServiceRequestException
             Console.WriteLine("Error: " + ex2.Message)
             Console.WriteLine("Error: " + ex2.XmlMessage)
-            Console.Read()
+            Throw New Exception(ex2.Message.ToString)
         Catch ex1 As WebException
             Console.WriteLine("Error: " + ex1.Message)
-            Console.Read()
+            Throw New Exception(ex1.Message.ToString)
         End Try
 
     End Function
