@@ -188,9 +188,11 @@ Partial Public Class clsWebService
             Else
                 MessageBox.Show("Templatepath not exist: " & TemplatePath, ReturnLanguageString("ErrorInfo"), MessageBoxButtons.OK, MessageBoxIcon.Warning)
             End If
+            Return True
 
         Catch ex As Exception
             If DebugMode Then TraceUtils.WriteLine("ERROR Exception in Delete DEBUG-Files: " & ex.ToString)
+            Return False
         End Try
 
     End Function
@@ -501,7 +503,7 @@ Partial Public Class clsWebService
             ' Service_Group_Create deletes the groups entry again itself, so it also works when
             ' called directly.
             Service_Group_Delete()
-            Service_Group_Create(groups)
+            Return Service_Group_Create(groups)
 
         Catch ex As Exception
             If DebugMode Then TraceUtils.WriteLine("ERROR Exception in Delete DEBUG-Files: " & ex.ToString)
