@@ -36,8 +36,8 @@ Partial Public Class clsWebService
                 TraceUtils.WriteLine("ServiceAppointmentDeleteGroup")
             End If
 
-            ' Pages hold 100 items starting at RecNbr. The next offset comes from the response,
-            ' and the loop ends once that offset reaches TotalItemsInView.
+            ' Pages hold 100 items starting at RecNbr. RecNbr counts the matching items left in
+            ' place, and the loop ends once the response offset reaches TotalItemsInView.
             Dim RecNbr As Integer = 0
             While True
                 Dim EwsView As IndexedPageView = New IndexedPageView(RecNbr, IndexBasePoint.Beginning, 100)
@@ -48,12 +48,13 @@ Partial Public Class clsWebService
                     ' Deleted Items. Other item types carrying the address stay.
                     If TypeOf Response.Items(i) Is Independentsoft.Exchange.Contact Then
                         myServiceService.DeleteItem(Response.Items(i).ItemId, DeleteType.HardDelete)
+                    Else
+                        RecNbr += 1
                     End If
                 Next
                 If Response.IndexedPagingOffset >= Response.TotalItemsInView Then
                     Exit While
                 Else
-                    RecNbr = Response.IndexedPagingOffset
                     ' Progress is reported only between pages, never after the last one.
                     RaiseEvent BgwInfo(Response.IndexedPagingOffset, Response.TotalItemsInView)
                 End If
