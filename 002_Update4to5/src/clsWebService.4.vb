@@ -51,16 +51,12 @@ Partial Public Class clsWebService
         Catch ex As Independentsoft.Exchange.ServiceRequestException
             Console.WriteLine("Error: " & ex.Message)
             Console.WriteLine("Error: " & ex.XmlMessage)
-            Console.Read()
-            ' Leaving the Try here falls through to End Function, so on these errors the caller
-            ' gets Nothing rather than an empty list, and only after Console.Read has waited for
-            ' input.
-            Exit Try
+            ' These errors are rethrown as a plain Exception carrying only the message.
+            Throw New System.Exception(ex.Message.ToString)
 
         Catch ex As System.Net.WebException
             Console.WriteLine("Error: " & ex.Message)
-            Console.Read()
-            Exit Try
+            Throw New System.Exception(ex.Message.ToString)
 
         End Try
 
@@ -89,21 +85,23 @@ Partial Public Class clsWebService
                    RstFindGroup, _
                    New IndexedPageView(Index, IndexBasePoint.Beginning, 100))
 
+                Dim Deleted As Integer = 0
                 For i = 0 To myFolder.Items.Count - 1
 
                    If TypeOf (myFolder.Items.Item(i)) Is Contact Then
 
                       Dim Delete As Response = myServiceService.DeleteItem(myFolder.Items.Item(i).ItemId, DeleteType.HardDelete)
+                      Deleted += 1
 
                    End If
 
                 Next
 
                ' The loop ends once the returned offset reaches the total in view. For example, an
-               ' offset of 100 with 250 in view starts the next request at 100 and reports 100 of
-               ' 250. The last page raises no progress event.
+               ' offset of 100 with 250 in view starts the next request at 100 less the items
+               ' deleted and reports 100 of 250. The last page raises no progress event.
                If myFolder.IndexedPagingOffset < myFolder.TotalItemsInView Then
-                  Index = myFolder.IndexedPagingOffset
+                  Index = myFolder.IndexedPagingOffset - Deleted
                   RaiseEvent BgwInfo(myFolder.IndexedPagingOffset, myFolder.TotalItemsInView) 'raise the progress event.
                   Continue While
                Else : Exit While
@@ -225,7 +223,7 @@ Partial Public Class clsWebService
 
         Try
             Dim myFolder As FindItemResponse = myServiceService.FindItem( _
-               StandardFolder.Contacts, _
+               SharedMailboxFolderId, _
                ContactPropertyPath.AllPropertyPaths, _
                RstFindGroup)
 
@@ -250,15 +248,12 @@ Partial Public Class clsWebService
         Catch ex As Independentsoft.Exchange.ServiceRequestException
             Console.WriteLine("Error: " & ex.Message)
             Console.WriteLine("Error: " & ex.XmlMessage)
-            Console.Read()
-            ' Falls through to End Function, which returns Nothing after Console.Read has waited
-            ' for input.
-            Exit Try
+            ' These errors are rethrown as a plain Exception carrying only the message.
+            Throw New System.Exception(ex.Message.ToString)
 
         Catch ex As System.Net.WebException
             Console.WriteLine("Error: " & ex.Message)
-            Console.Read()
-            Exit Try
+            Throw New System.Exception(ex.Message.ToString)
 
         End Try
 
@@ -285,18 +280,20 @@ Partial Public Class clsWebService
                    RstFindGroup, _
                    New IndexedPageView(Index, IndexBasePoint.Beginning, 100))
 
+                Dim Deleted As Integer = 0
                 For i = 0 To myFolder.Items.Count - 1
 
                     If TypeOf (myFolder.Items.Item(i)) Is Contact Then
 
                         Dim Delete As Response = myServiceService.DeleteItem(myFolder.Items.Item(i).ItemId, DeleteType.HardDelete)
+                        Deleted += 1
 
                     End If
 
                 Next
 
                 If myFolder.IndexedPagingOffset < myFolder.TotalItemsInView Then
-                    Index = myFolder.IndexedPagingOffset
+                    Index = myFolder.IndexedPagingOffset - Deleted
                     RaiseEvent BgwInfo(myFolder.IndexedPagingOffset, myFolder.TotalItemsInView) 'raise the progress event.
                     Continue While
                 Else : Exit While
