@@ -170,7 +170,7 @@ Partial Public Class clsWebService
 
         Try
             Dim f1 As Restriction = New IsEqualTo(ContactPropertyPath.Email1Address, sUserMail)
-            Dim findContacts As FindItemResponse = myServiceService.FindItem(StandardFolder.Contacts, ContactPropertyPath.AllPropertyPaths, f1)
+            Dim findContacts As FindItemResponse = myServiceService.FindItem(folderid, ContactPropertyPath.AllPropertyPaths, f1)
 
             For index As Integer = 0 To findContacts.Items.Count - 1
                 If TypeOf findContacts.Items(index) Is Contact Then
@@ -198,16 +198,15 @@ Partial Public Class clsWebService
             Return contactUser
 
         Catch eex As Independentsoft.Exchange.ServiceRequestException
-            ' Failures are only written to the console, and the method then falls through to
-            ' return Nothing. A Nothing result therefore means either that no contact matched or
-            ' that the request failed.
+            ' Failures are written to the console and rethrown as a plain System.Exception. A
+            ' Nothing result therefore means only that no contact matched.
             Console.WriteLine("Error: " + eex.Message)
             Console.WriteLine("Error: " + eex.XmlMessage)
-            Console.Read()
+            Throw New System.Exception(eex.Message.ToString)
 
         Catch wex As System.Net.WebException
             Console.WriteLine("Error: " + wex.Message)
-            Console.Read()
+            Throw New System.Exception(wex.Message.ToString)
         End Try
 
         Return Nothing
