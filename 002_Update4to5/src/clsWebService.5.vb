@@ -187,6 +187,8 @@ Partial Public Class clsWebService
                 Throw New System.Exception(strError)
             End If
 
+            Return True
+
         Catch ex As Exception
             TraceUtils.WriteLine("Error: ReadMainSettingsFromXml - " & ex.Message.ToString())
             Throw New System.Exception("Error: ReadMainSettingsFromXml - " & ex.Message.ToString())
