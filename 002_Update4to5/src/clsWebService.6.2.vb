@@ -77,7 +77,7 @@ Partial Public Class clsWebService
                         ' Location is read as pipe-separated parts, with the CategoryID in part 1
                         ' and Notes in part 2. If a part is missing or not numeric, the empty
                         ' Catch keeps the default value.
-                        Dim arrLocation() As String = cAppointment.Location.Split("|")
+                        Dim arrLocation() As String = If(cAppointment.Location, "").Split("|")
 
                         Try
                             oofAppointment.CategoryID = CInt(arrLocation(1))
