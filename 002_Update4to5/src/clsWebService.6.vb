@@ -30,7 +30,7 @@ Partial Public Class clsWebService
 
         Try
             Dim myCriteria As IsEqualTo = New IsEqualTo(ContactPropertyPath.Email1Address, sUserMail)
-            myFindItemResponse = myServiceService.FindItem(Independentsoft.Exchange.StandardFolder.Contacts, ContactPropertyPath.AllPropertyPaths, myCriteria)
+            myFindItemResponse = myServiceService.FindItem(myFolderId, ContactPropertyPath.AllPropertyPaths, myCriteria)
             For i As Integer = 0 To myFindItemResponse.Items.Count - 1
                 If TypeOf myFindItemResponse.Items(i) Is Contact Then
                     ' Each hit is fetched again by item id. Its body is then decrypted and parsed
