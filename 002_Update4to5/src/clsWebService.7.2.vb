@@ -9,7 +9,7 @@ Partial Public Class clsWebService
 
     ''' <summary>
     ''' Removes the first rule named CI-Out-of-Office-Manager, matched without regard to case. Every
-    ''' error is swallowed and logged only in DebugMode, so the caller gets no sign of failure.
+    ''' error is logged only in DebugMode and then rethrown to the caller.
     ''' </summary>
     Private Sub DeleteRule()
 
@@ -80,6 +80,7 @@ Partial Public Class clsWebService
             If (DebugMode) Then
                 TraceUtils.WriteLine("DeleteDelegate Ex:" & ex.ToString())
             End If
+            Throw
         End Try
     End Sub
 
