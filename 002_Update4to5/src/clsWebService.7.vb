@@ -58,7 +58,7 @@ Partial Public Class clsWebService
                         ' Part 0 is not read; part 1 is CategoryID and part 2 is Notes. A missing
                         ' or unconvertible part is swallowed below and leaves that field at its
                         ' default.
-                        Dim appValues As String() = tempAppointment.Location.Split("|")    'Values separated by "|"
+                        Dim appValues As String() = If(tempAppointment.Location, "").Split("|")    'Values separated by "|"
                         Try
                             appointment.CategoryID = appValues(1)                           'CategoryID
                         Catch ex As Exception
@@ -110,8 +110,10 @@ Partial Public Class clsWebService
                                         adda = True
                                         appointments.Add(tAppointmentPropertiesInfo)                                            'Add the DB.UserPropertiesInfo object to List() of DB.UserPropertiesInfo objects.
                                     End If
+                                Catch ex As Net.WebException
+                                    Throw
                                 Catch ex As Exception
-                                    ' Any exception here, not only an index past the series end,
+                                    ' Any other exception here, not only an index past the series end,
                                     ' stops the loop and keeps the occurrences already added.
                                     Exit For                                                                'Skip the rest if exception occurred because occurence index too big for real occurances.
                                 End Try
