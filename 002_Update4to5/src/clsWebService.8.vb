@@ -45,14 +45,14 @@ Partial Public Class clsWebService
             Next
             Return aList
         Catch ex As Exchange.ServiceRequestException
-            ' After either error the function ends without reaching Return, so the caller gets
-            ' Nothing. Console.Read waits for console input before that happens.
+            ' After either error the message is written to the console and an exception carrying
+            ' only the message is thrown.
             Console.WriteLine("Error: " & ex.Message)
             Console.WriteLine("Error: " & ex.XmlMessage)
-            Console.Read()
+            Throw New Exception(ex.Message.ToString)
         Catch exWeb As Net.WebException
             Console.WriteLine("Error: " & exWeb.Message)
-            Console.Read()
+            Throw New Exception(exWeb.Message.ToString)
         End Try
 
     End Function
@@ -84,21 +84,24 @@ Partial Public Class clsWebService
             Dim aPageView As Exchange.IndexedPageView
             Dim aFindItemResponse As Exchange.FindItemResponse
             Dim aOffset As Integer = 0
+            Dim aDeleted As Integer
             Dim aResponse As Exchange.Response
             While True
                 ' Create an Indexed Page View to read   
                 aPageView = New Exchange.IndexedPageView(aOffset, Exchange.IndexBasePoint.Beginning, 100)
                 aFindItemResponse = myServiceService.FindItem(impersonatedCaleendarId, Exchange.AppointmentPropertyPath.AllPropertyPaths, isEqualTo, aPageView)
 
+                aDeleted = 0
                 For i As Integer = 0 To aFindItemResponse.Items.Count - 1
                     If TypeOf aFindItemResponse.Items.Item(i) Is Exchange.Contact Then
                         aResponse = myServiceService.DeleteItem(aFindItemResponse.Items(i).ItemId, Exchange.DeleteType.HardDelete)
+                        aDeleted += 1
                     End If
                 Next
                 ' The loop stops once the reported offset reaches the total in view, so an empty
                 ' result ends it after a single request.
                 If aFindItemResponse.IndexedPagingOffset < aFindItemResponse.TotalItemsInView Then
-                    aOffset = aFindItemResponse.IndexedPagingOffset
+                    aOffset = aFindItemResponse.IndexedPagingOffset - aDeleted
                     ' Listeners get the progress as the current offset and the total item count.
                     RaiseEvent BgwInfo(aFindItemResponse.IndexedPagingOffset, aFindItemResponse.TotalItemsInView)
                 Else
@@ -133,7 +136,7 @@ Partial Public Class clsWebService
                 aRet = xmlService_XmlToAppointment(aAppointment.BodyPlainText)
             Else
                 If TypeOf aAppointment.Body.Text Is String And Not aAppointment.Body.Text Is Nothing Then
-                    aRet = xmlService_XmlToAppointment(aAppointment.BodyPlainText)
+                    aRet = xmlService_XmlToAppointment(aAppointment.Body.Text)
                 End If
             End If
 
