@@ -122,11 +122,11 @@ Partial Public Class clsWebService
                     sGetExchangeUrl = GetAutoDiscoverOutlookInfoICred(credential, sServer, sMailbox)
                 End If
 
-                ' Reuses the existing session when a service object already exists or the URL
+                ' Reuses the existing session when a service object already exists and the URL
                 ' matches the one last stored in CurrentServer. The jump skips the version probe,
                 ' the service-mailbox setup and the version mapping, so the RequestServerVersion
                 ' chosen on the first call stays in effect.
-                If Not Me.ewsService Is Nothing Or Me.CurrentServer = sGetExchangeUrl Then ' Server did not change
+                If Not Me.ewsService Is Nothing AndAlso Me.CurrentServer = sGetExchangeUrl Then ' Server did not change
                     GoTo CheckMailbox
                 End If
 
@@ -142,10 +142,9 @@ Partial Public Class clsWebService
                     vMinorVersion = findFolderResponse.ServerVersionInfo.MinorVersion
                 End If
                 If DebugMode Then TraceUtils.WriteLine("DEFCRED 2")
-                If Not Me.ewsMailbox Is Nothing Then
-                    GoTo CheckMailbox
+                If Me.ewsMailbox Is Nothing Then
+                    Me.ewsMailbox = New Mailbox(sMailbox)
                 End If
-                Me.ewsMailbox = New Mailbox(sMailbox)
                 If DebugMode Then TraceUtils.WriteLine("DEFCRED 3")
             Else
                 ' Explicit credentials, taken from the values passed to the constructor.
@@ -184,17 +183,18 @@ Partial Public Class clsWebService
                 Me.ewsService.KeepAlive = False
                 If DebugMode Then TraceUtils.WriteLine("NWCRED 2")
 
-                If Not Me.ewsMailbox Is Nothing Then
-                    GoTo CheckMailbox
+                If Me.ewsMailbox Is Nothing Then
+                    Me.ewsMailbox = New Mailbox(sMailbox)
                 End If
-                Me.ewsMailbox = New Mailbox(sMailbox)
                 If DebugMode Then TraceUtils.WriteLine("NWCRED 3")
             End If
 
             ' The service mailbox is only prepared in EWS-only mode, and this happens before the
             ' version mapping below is applied to the user session.
             If WorkModeEWSOnly Then
+                Dim sUserServer As String = Me.CurrentServer
                 InitServiceMailbox()
+                Me.CurrentServer = sUserServer
             End If
 
             Try
