@@ -83,14 +83,16 @@ Partial Public Class clsWebService
             If DebugMode Then TraceUtils.WriteLine("ServiceAppointmentDeleteGroup")
             Dim offset As Integer = 0
             Do
-                ' Each page starts at the offset the previous response reported. Zero starts at
-                ' the first item.
+                ' Each page starts at the offset the previous response reported, less the items
+                ' deleted from that page. Zero starts at the first item.
                 Dim contactsView As New IndexedPageView(offset, IndexBasePoint.Beginning, 100)
+                Dim deletedCount As Integer = 0
                 Dim response As FindItemResponse = myServiceService.FindItem(contactsID, AppointmentPropertyPath.AllPropertyPaths, filter, contactsView)
 
                 For I As Integer = 0 To response.Items.Count - 1
                     If TypeOf response.Items(I) Is Contact Then
                         myServiceService.DeleteItem(response.Items(I).ItemId, DeleteType.MoveToDeletedItems)
+                        deletedCount += 1
                     End If
                 Next
 
@@ -99,7 +101,7 @@ Partial Public Class clsWebService
                 If response.IndexedPagingOffset >= response.TotalItemsInView Then
                     Exit Do
                 End If
-                offset = response.IndexedPagingOffset
+                offset = response.IndexedPagingOffset - deletedCount
                 ' Reports progress as the current offset out of the total.
                 RaiseEvent BgwInfo(response.IndexedPagingOffset, response.TotalItemsInView)
             Loop
@@ -126,15 +128,15 @@ Partial Public Class clsWebService
         If Me.myServiceService Is Nothing Then
             Me.InitServiceMailbox()
         End If
-        Dim aPoint As DB.UserPropertiesInfo
+        Dim aPoint As New DB.UserPropertiesInfo
 
         Try
 
             Dim response As Appointment = myServiceService.GetAppointment(ExchangeID)
-            If TypeOf response.BodyPlainText Is String And response.BodyPlainText IsNot Nothing Then
+            If Not String.IsNullOrEmpty(response.BodyPlainText) Then
                 aPoint = Me.xmlService_XmlToAppointment(response.BodyPlainText)
             ElseIf TypeOf response.Body.Text Is String And response.Body.Text IsNot Nothing Then
-                aPoint = Me.xmlService_XmlToAppointment(response.BodyPlainText)
+                aPoint = Me.xmlService_XmlToAppointment(response.Body.Text)
             End If
 
             If response.InstanceType = InstanceType.Occurrence Then
