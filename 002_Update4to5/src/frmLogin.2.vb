@@ -3,6 +3,8 @@ Imports System.Security.Principal
 
 Public Class frmLogin
 
+    Private blnUserNamePreset As Boolean
+
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
         Cursor.Current = Cursors.WaitCursor
 
@@ -10,8 +12,7 @@ Public Class frmLogin
         ' login instead.
         If String.Compare(txtUserName.Text, "Admin", True) = 0 Then
             Try
-                ' The password is compared untrimmed, unlike the directory path below, which trims
-                ' it.
+                ' The password is compared untrimmed, as in the directory path below.
                 If txtPassword.Text = cSettings.AdminPass Then
                     bUsrAdmin = True
                     blnAuthenticated = True
@@ -22,6 +23,7 @@ Public Class frmLogin
                     blnAuthenticated = False
                     TraceUtils.WriteLine("MBox 104")
                     MessageBox.Show(ReturnLanguageString("UsernameOrPassWrong"), ReturnLanguageString("Loginfailedheader"), MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    Me.DialogResult = Windows.Forms.DialogResult.Cancel
                     txtPassword.SelectAll()
                 End If
             Catch ex As Exception
@@ -31,9 +33,9 @@ Public Class frmLogin
 
             ' An empty OtherLoginDomain falls back to modActiveDirectory.GetDomainName.
             If OtherLoginDomain = String.Empty Then
-                blnAuthenticated = AuthenticateUser(modActiveDirectory.GetDomainName, txtUserName.Text.Trim, txtPassword.Text.Trim)
+                blnAuthenticated = AuthenticateUser(modActiveDirectory.GetDomainName, txtUserName.Text.Trim, txtPassword.Text)
             Else
-                blnAuthenticated = AuthenticateUser(OtherLoginDomain, txtUserName.Text.Trim, txtPassword.Text.Trim)
+                blnAuthenticated = AuthenticateUser(OtherLoginDomain, txtUserName.Text.Trim, txtPassword.Text)
             End If
             bUsrAdmin = False
             Cursor.Current = Cursors.Default
@@ -58,9 +60,9 @@ Public Class frmLogin
     End Sub
 
     Public Function Init() As Boolean
-        ' If this runs before the form loads, the English branch of SetLanguage overwrites this
-        ' name with "Admin".
+        ' If this runs before the form loads, the English branch of SetLanguage keeps this name.
         txtUserName.Text = Environment.UserName
+        blnUserNamePreset = True
     End Function
 
     Private Sub frmLogin_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -77,7 +79,7 @@ Public Class frmLogin
             Me.Label1.Text = "User"
             Me.Label2.Text = "Password"
             Me.lblAuthenticated.Text = "False"
-            Me.txtUserName.Text = "Admin"
+            If Not blnUserNamePreset Then Me.txtUserName.Text = "Admin"
         Else
             Me.Text = "Anmelden --- TorriLor Update 4 -> 5"
             Me.cmdCancel.Text = "Abbrechen"
