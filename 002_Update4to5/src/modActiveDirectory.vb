@@ -14,11 +14,12 @@ Module modActiveDirectory
     Public Function AuthenticateUser(ByVal strDomain As String, ByVal strLoginName As String, _
         ByVal strPassword As String) As Boolean
         Dim blnAuthenticated As Boolean = False
+        If String.IsNullOrEmpty(strPassword) Then Return False
+        Dim objDirEntry As DirectoryEntry = Nothing
+        Dim sysSearcherObject As DirectorySearcher = Nothing
         Try
-            Dim objDirEntry As DirectoryEntry
 
             objDirEntry = New DirectoryEntry("LDAP://" & strDomain, strLoginName, strPassword)
-            Dim sysSearcherObject As DirectorySearcher
             Dim sysSearchResultColection As SearchResult
 
             sysSearcherObject = New DirectorySearcher(objDirEntry)
@@ -29,6 +30,9 @@ Module modActiveDirectory
             blnAuthenticated = True
         Catch ex As Exception
             blnAuthenticated = False
+        Finally
+            If sysSearcherObject IsNot Nothing Then sysSearcherObject.Dispose()
+            If objDirEntry IsNot Nothing Then objDirEntry.Dispose()
         End Try
         Return blnAuthenticated
     End Function
