@@ -275,6 +275,7 @@ Module modConvert4to5
             If (cWS Is Nothing) Then cWS = New clsWebService(eUser, ePass, eDomain, eUseWIA)
 
             If Not cWS.AuthenticateExternalUser2010(eMail, eUseWIA) Then
+                cWS = Nothing
                 Return False
             Else
                 ' get Auth User
@@ -283,14 +284,15 @@ Module modConvert4to5
                     ' as a failed check instead of propagating.
                     TempUser = cWS.GetGALUserBysAMAccountName(eMail)
                 Catch ex As Exception
+                    cWS = Nothing
                     Return False
                 End Try
 
                 ' The mail of the entry found, not eMail as typed, is recorded globally as the
                 ' authenticated user.
                 WorkModeEWSAuthenticatedUser = TempUser.Mail
-                ' Only a successful lookup clears cWS. After a failed authentication the instance
-                ' remains, and the next call reuses it.
+                ' A successful lookup clears cWS, as does any failure, so the next call
+                ' builds a new instance from the credentials it is given.
                 cWS = Nothing
 
             End If
@@ -340,14 +342,14 @@ Module modConvert4to5
     Public Sub PlainTextAuthentication(oServer As String, oUser As String, oPassword As String, oSendTo As String, oFrom As String, oSubject As String, oBody As String)
         ' MailMessage throws on an empty or malformed sender or recipient. That, and any failure
         ' in Send, propagates to the caller.
-        Dim message = New MailMessage(oFrom, oSendTo)
+        Using message = New MailMessage(oFrom, oSendTo)
         message.Subject = oSubject
         message.IsBodyHtml = False
         message.Body = oBody
 
         ' No port is set, so the SmtpClient default or the application's mail configuration
         ' applies.
-        Dim smtp = New SmtpClient(oServer)
+        Using smtp = New SmtpClient(oServer)
         smtp.Host = oServer
         smtp.UseDefaultCredentials = False
 
@@ -357,6 +359,8 @@ Module modConvert4to5
         ' that flag replaces the Credentials property.
         smtp.Credentials = basicAuthenticationInfo
         smtp.Send(message)
+        End Using
+        End Using
 
 
     End Sub
@@ -411,11 +415,10 @@ Module modConvert4to5
                 TraceUtils.WriteLine($"Check if User {user.Login} in Group {myTemplateName}.")
 
                 For j As Integer = 0 To user.MemberOf.Length - 1
-                    ' This is a case-insensitive substring search for "cn=<group>" anywhere in the
-                    ' distinguished name. The group "Sales" therefore also matches "CN=Sales
-                    ' Team,...", and it matches text inside other parts of the name. Groups whose
-                    ' names share a prefix depend on list order.
-                    If user.MemberOf(j).ToLower.IndexOf("cn=" & myTemplateName.ToLower) <> -1 Then
+                    ' This is a case-insensitive comparison of "cn=<group>" with the first part of
+                    ' the distinguished name. The group "Sales" therefore does not match "CN=Sales
+                    ' Team,...", and text inside other parts of the name is not matched.
+                    If (user.MemberOf(j).ToLower & ",").StartsWith("cn=" & myTemplateName.ToLower & ",", StringComparison.Ordinal) Then
                         TraceUtils.WriteLine($"User {user.Login} found as Member of {myTemplateName}.")
 
                         Dim tempTemplate As String = myGroupInfoList.Item(i).OOFTemplate
@@ -459,6 +462,7 @@ Module modConvert4to5
         Catch ex As Exception
             ' A null MemberOf or list, or any other failure, ends here and looks the same to the
             ' caller as "no group found": String.Empty.
+            TraceUtils.WriteLine($"Template-Error: {ex}")
             Return String.Empty
         End Try
 
@@ -551,7 +555,7 @@ Module modConvert4to5
                 Case "Filesize"
                     Return "File size:"
                 Case "FolderEditorNotFound"
-                    Return "Der Ordner 'Editor' wurde nicht gefunden!"
+                    Return "The folder 'Editor' was not found!"
                 Case "ForwardIsAlreadyActive"
                     Return "Forwarding is already active. Will you deactivate it?"
                 Case "Forwarduserrequired"
