@@ -35,10 +35,11 @@ Module modXML4
     ''' freely. An existing file at IniFile is overwritten.
     ''' </summary>
     Public Sub XMLWriter(ByVal IniFile As String)
+        Dim w As XmlTextWriter = Nothing
         Try
             'Datei öffnen
             Dim d As UnicodeEncoding = New UnicodeEncoding
-            Dim w As XmlTextWriter = New XmlTextWriter(IniFile, d)
+            w = New XmlTextWriter(IniFile, d)
             'Formatierung einschalten
             w.Formatting = Formatting.Indented
             w.Indentation = 4
@@ -153,6 +154,7 @@ Module modXML4
             w.Close()
         Catch ex As Exception
             ' Any write error is traced and shown to the user in full; it is not rethrown.
+            If w IsNot Nothing Then w.Close()
             TraceUtils.WriteLine("MBox XMLWriter")
             MessageBox.Show(ex.ToString, ReturnLanguageString("ErrorInfo"), MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
@@ -163,7 +165,7 @@ Module modXML4
 
     ''' <summary>
     ''' Fields whose attribute is missing from the file are not reset and keep their previous
-    ''' values. If the same attribute appears twice, the later one wins. There is no Try here, so a
+    ''' values. If the same attribute appears twice, the later one wins. There is no Catch here, so a
     ''' malformed file raises an XmlException to the caller.
     ''' </summary>
     Public Sub XMLReader(ByVal IniFile As String)
@@ -174,6 +176,7 @@ Module modXML4
         Dim reader As XmlReader = New XmlTextReader(IniFile) With {.XmlResolver = Nothing}
         Dim Name, Attr, Wert As String
 
+        Try
         While reader.Read
             Select Case reader.NodeType
                 Case XmlNodeType.Element
@@ -400,8 +403,10 @@ Module modXML4
                     Console.WriteLine("Es folgt ein Kommentar: " & reader.Value)
             End Select
         End While
-        ' Close releases the file so that XMLWriter can overwrite it afterwards.
-        reader.Close()
+        Finally
+            ' Close releases the file so that XMLWriter can overwrite it afterwards.
+            reader.Close()
+        End Try
         reader = Nothing
     End Sub
 #End Region
