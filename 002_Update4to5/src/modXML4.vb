@@ -27,13 +27,14 @@ Module modXML4
     ''' </summary>
     ''' <param name="IniFile">Ini-Datei mit Pfad</param>
     Sub XMLWriter(ByVal IniFile As String)
+        Dim wrt As XmlTextWriter = Nothing
         Try
             ' UnicodeEncoding writes UTF-16 little-endian with a byte order mark, and the
             ' declaration says utf-16. XmlTextReader detects this when reading the file back.
             Dim encoding As New System.Text.UnicodeEncoding()
             ' Opening the writer creates the file or overwrites an existing one before any setting
             ' is written.
-            Dim wrt As New XmlTextWriter(IniFile, encoding)
+            wrt = New XmlTextWriter(IniFile, encoding)
             With wrt
                 .Formatting = Formatting.Indented
                 .Indentation = 4
@@ -144,6 +145,12 @@ Module modXML4
             End With
 
         Catch ex As Exception
+            If wrt IsNot Nothing Then
+                Try
+                    wrt.Close()
+                Catch
+                End Try
+            End If
             ' Write errors are shown to the user and not rethrown, so the caller cannot tell
             ' whether the file was written.
             TraceUtils.WriteLine("MBox XMLWriter")
@@ -165,6 +172,7 @@ Module modXML4
         Dim xnr As XmlReader = New XmlTextReader(IniFile) With {.XmlResolver = Nothing}
 
         With xnr
+            Try
             ' The attribute loop below moves the reader onto attributes. The next Read continues
             ' from the element's following node, so every Option element is visited.
             Do While .Read()
@@ -401,9 +409,10 @@ Module modXML4
                         Console.WriteLine("Es folgt ein Kommentar: " & .Value)
                 End Select
             Loop
-            ' Close releases the file handle. It is reached only if the whole document reads
-            ' without an exception.
+            Finally
+            ' Close releases the file handle, also when reading throws an exception.
             .Close()
+            End Try
         End With
 
     End Sub
