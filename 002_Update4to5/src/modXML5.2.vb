@@ -17,9 +17,9 @@ Module modXML5
     ''' is silently ignored on the next read.
     ''' </summary>
     Public Sub XMLWriter5(ByVal IniFile As String)
+        Dim myXmlTextWriter As XmlTextWriter = Nothing
         Try
 
-            Dim myXmlTextWriter As XmlTextWriter
             Dim unicode As New System.Text.UnicodeEncoding
             ' UnicodeEncoding writes UTF-16, and WriteStartDocument declares that encoding.
             ' XmlTextReader in XMLReader5 detects it from the byte order mark.
@@ -152,6 +152,8 @@ Module modXML5
         Catch ex As Exception
             TraceUtils.WriteLine("MBox XMLWriter")
             MessageBox.Show(ex.ToString, ReturnLanguageString("ErrorInfo"), MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Finally
+            If myXmlTextWriter IsNot Nothing Then myXmlTextWriter.Close()
         End Try
     End Sub
 
@@ -167,6 +169,7 @@ Module modXML5
         Dim crypter5 = New CryptEncrypt()
 
         Dim reader As XmlReader = New XmlTextReader(IniFile)
+        Try
         While reader.Read
             Select Case reader.NodeType
                 Case XmlNodeType.Element
@@ -367,7 +370,9 @@ Module modXML5
                     Console.WriteLine("Es folgt ein Kommentar: " & reader.Value)
             End Select
         End While
-        reader.Close()
+        Finally
+            reader.Close()
+        End Try
         reader = Nothing
     End Sub
 #End Region
