@@ -19,7 +19,7 @@ Module modXML5
         ' Writes every setting as its own Option element with a single attribute. XMLReader5
         ' depends on this shape and on the exact attribute names. Encrypted values come from a
         ' single CryptEncrypt instance.
-        Dim objWriter As XmlTextWriter
+        Dim objWriter As XmlTextWriter = Nothing
         Try
             Dim unicode As New UnicodeEncoding()
             ' Opening by path creates the file or truncates an existing one. It is written as
@@ -144,6 +144,8 @@ Module modXML5
             ' rethrown, so a partly written file can remain.
             TraceUtils.WriteLine("MBox XMLWriter")
             MessageBox.Show(ex.ToString, ReturnLanguageString("ErrorInfo"), MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Finally
+            If objWriter IsNot Nothing Then objWriter.Close()
         End Try
 
     End Sub
@@ -159,6 +161,7 @@ Module modXML5
 
         ' The DTD is skipped rather than processed.
         Dim reader As XmlReader = New XmlTextReader(IniFile) With {.DtdProcessing = DtdProcessing.Ignore}
+        Try
         Dim fldname As String = ""
         Dim fldvalue As String = ""
 
@@ -401,9 +404,11 @@ Module modXML5
             End Select
 
         End While
-        ' Close is reached only when the whole file has been read. An exception from Read
-        ' propagates to the caller.
-        reader.Close()
+        Finally
+            ' The reader is closed in every case. An exception from Read
+            ' propagates to the caller.
+            reader.Close()
+        End Try
 
     End Sub
 End Module
