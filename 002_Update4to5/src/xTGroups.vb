@@ -24,19 +24,18 @@ Public Class xTGroups
             Try
                 .Groupname = auslesen(reader("Groupname"))
                 .OOFTemplate = auslesen(reader("OOFTemplate"))
-                ' GetInt32 and GetBoolean throw on DBNull or on another column type, so a null
-                ' Priority ends reading at this point.
-                .Priority = reader.GetInt32(reader.GetOrdinal("Priority"))
+                ' A null Priority reads as 0. GetBoolean throws on DBNull or on another column type.
+                .Priority = ZahlAuslesen(reader("Priority"))
                 .PublicFolder = auslesen(reader("PublicFolder"))
                 .PublicFolderIsRessourceMailbox = reader.GetBoolean(reader.GetOrdinal("PublicFolderIsRessourceMailbox"))
 
             Catch ex As Exception
                 TraceUtils.WriteLine("MBox Fetch TGroups")
                 MessageBox.Show(ex.ToString, ReturnLanguageString("ErrorInfo"), MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Throw
             End Try
         End With
-        ' After a read error the item is still returned, keeping only the fields read before the
-        ' failure.
+        ' After a read error the exception is passed on, so no partly filled item is returned.
         Return item
     End Function
 
@@ -56,7 +55,7 @@ Public Class xTGroups
         Dim reader As OleDbDataReader = command.ExecuteReader()
         Do While reader.Read
             Try
-                ' Fetch catches its own errors, so partly read groups are still added to the list.
+                ' Fetch passes its read errors on, so partly read groups are skipped here.
                 List.Add(Fetch(reader))
             Catch ex As Exception
             End Try
@@ -105,6 +104,7 @@ Public Class xTGroups
                     command.ExecuteScalar()
                 Catch ex As Exception
                     MessageBox.Show(ex.ToString)
+                    Throw
                 End Try
             Else
                 Try
@@ -120,6 +120,7 @@ Public Class xTGroups
                     command.ExecuteScalar()
                 Catch ex As Exception
                     MessageBox.Show(ex.ToString)
+                    Throw
                 End Try
             End If
             Return item
