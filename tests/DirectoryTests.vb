@@ -139,7 +139,7 @@ Public Class DirectoryTests
     <Fact>
     Public Sub Lists_UsersAndGroups_AddressList_CNVariants()
         Dim both As List(Of User) = myADcontroller.GetAllUsers_And_Groups()
-        Assert.Equal({"Sales Team", "Support"}, both.Skip(7).Select(Function(u) u.Login))
+        Assert.Equal({"Sales Team", "Support"}, both.Skip(5).Select(Function(u) u.Login))
 
         Dim gal As String() = Logins(myADcontroller.GetAllUsers_And_Groups_From_GlobalAdressList(""))
         Assert.Contains("aberg", gal)

@@ -195,12 +195,13 @@ Public Class ADController
         Try
             TraceUtils.WriteLine(String.Format("{0} Start Find Domain Controller", Date.Now))
             Dim domctrl As DomainController
-            ' An exception from this site search lands in the Catch below and skips the
-            ' domain-wide search too. The search below runs only when this call returns without a
-            ' name.
-            domctrl = objDomain.FindDomainController(siteName, LocatorOptions.WriteableRequired)
-            If Not domctrl Is Nothing Then
-                dcName = domctrl.Name
+            ' The site search runs only when the site is known. The search below runs only when it
+            ' gives no name.
+            If Not String.IsNullOrEmpty(siteName) Then
+                domctrl = objDomain.FindDomainController(siteName, LocatorOptions.WriteableRequired)
+                If Not domctrl Is Nothing Then
+                    dcName = domctrl.Name
+                End If
             End If
 
             If String.IsNullOrEmpty(dcName) Then
@@ -1336,13 +1337,13 @@ Public Class ADController
         searcher.SearchRoot = entry
         Dim homeMDBQuery As String
         homeMDBQuery = "(|"
-        For Each MDB As String In _homeMDB
+        For Each MDB As String In If(_homeMDB, New StringCollection())
             homeMDBQuery = homeMDBQuery + "(homeMDB=" + MDB + ")"
         Next
         homeMDBQuery += ")"
 
         homeMDBQuery = "(homemdb=*)"
-        searcher.Filter = "(&(objectClass=user)(objectCategory=person)(memberOf=" + group.DistinguishedName + ")" + homeMDBQuery + ")"
+        searcher.Filter = "(&(objectClass=user)(objectCategory=person)(memberOf=" + EscapeLdapFilterValue(group.DistinguishedName) + ")" + homeMDBQuery + ")"
         TraceUtils.WriteLine("GetUserListOfGroup - Search filter: {0}", searcher.Filter)
 
         searcher.SearchScope = DirectoryServices.SearchScope.Subtree
@@ -1477,7 +1478,7 @@ Public Class ADController
                 Dim DepartmentQuery As String = String.Empty
                 Dim homeMDBQuery As String = String.Empty
                 homeMDBQuery = "(|"
-                For Each MDB As String In Me._homeMDB
+                For Each MDB As String In If(Me._homeMDB, New StringCollection())
                     homeMDBQuery += "(homeMDB=" + MDB + ")"
                 Next
                 homeMDBQuery += ")"
@@ -1722,7 +1723,7 @@ Public Class ADController
             Next
         Catch ex As Exception
         Finally
-            dsQuery.Dispose()
+            If dsQuery IsNot Nothing Then dsQuery.Dispose()
         End Try
         Return hResult
     End Function
@@ -1760,7 +1761,7 @@ Public Class ADController
             TraceUtils.WriteLine("MBox GetAllGroupsAsList")
             Windows.Forms.MessageBox.Show(ex.ToString)
         Finally
-            dsQuery.Dispose()
+            If dsQuery IsNot Nothing Then dsQuery.Dispose()
         End Try
         Return groupList
     End Function
@@ -1848,7 +1849,7 @@ Public Class ADController
                     If theUser.UserPrincipalName.ToLower.StartsWith("Migration.".ToLower) = True Then m_check = False
                     If String.Compare(theUser.xData(cSettings.xtensionAttribut), "-", True) = 0 Then m_check = False
                     If String.Compare(theUser.xData(cSettings.xtensionAttribut), "+", True) = 0 Then m_check = True
-                    allexchangeServerUsers.Add(theUser)
+                    If m_check Then allexchangeServerUsers.Add(theUser)
                 Next
             End If
             entry.Close()
