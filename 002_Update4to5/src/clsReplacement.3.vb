@@ -118,13 +118,16 @@ Partial Public Class clsReplacement
             End If
             s2 = Replace(s2, "@@postOfficeBox", _user.postOfficeBox)
             s2 = Replace(s2, "##postOfficeBox", _user.postOfficeBox)
+            If _user.logonWorkstations = "" Then
+                s2 = Replace(s2, "@@logonWorkstations ", _user.logonWorkstations)
+                s2 = ReplaceInTXT(s2, "##logonWorkstations")
+            End If
+            s2 = Replace(s2, "@@logonWorkstations", _user.logonWorkstations)
+            s2 = Replace(s2, "##logonWorkstations", _user.logonWorkstations)
             If _user.l = "" Then
                 s2 = Replace(s2, "@@l ", _user.l)
                 s2 = ReplaceInTXT(s2, "##l")
             End If
-            ' "@@l" and "##l" are prefixes of "@@logonWorkstations" and "##logonWorkstations",
-            ' which are handled further down. Any template token that starts with "l" right after
-            ' the marker is reached here first.
             s2 = Replace(s2, "@@l", _user.l)
             s2 = Replace(s2, "##l", _user.l)
             If _user.st = "" Then
@@ -157,12 +160,6 @@ Partial Public Class clsReplacement
             End If
             s2 = Replace(s2, "@@sAMAccountName", _user.Login)
             s2 = Replace(s2, "##sAMAccountName", _user.Login)
-            If _user.logonWorkstations = "" Then
-                s2 = Replace(s2, "@@logonWorkstations ", _user.logonWorkstations)
-                s2 = ReplaceInTXT(s2, "##logonWorkstations")
-            End If
-            s2 = Replace(s2, "@@logonWorkstations", _user.logonWorkstations)
-            s2 = Replace(s2, "##logonWorkstations", _user.logonWorkstations)
             If _user.profilePath = "" Then
                 s2 = Replace(s2, "@@profilePath ", _user.profilePath)
                 s2 = ReplaceInTXT(s2, "##profilePath")

@@ -148,6 +148,13 @@ Partial Public Class clsReplacement
                 sReturn = Replace(sReturn, "@@postOfficeBox", _user.postOfficeBox)
                 sReturn = Replace(sReturn, "##postOfficeBox", _user.postOfficeBox)
 
+                If (_user.logonWorkstations = "") Then
+                    sReturn = Replace(sReturn, "@@logonWorkstations ", _user.logonWorkstations)
+                    sReturn = ReplaceInHTM(sReturn, "##logonWorkstations")
+                End If
+                sReturn = Replace(sReturn, "@@logonWorkstations", _user.logonWorkstations)
+                sReturn = Replace(sReturn, "##logonWorkstations", _user.logonWorkstations)
+
                 If (_user.l = "") Then
                     sReturn = Replace(sReturn, "@@l ", _user.l)
                     sReturn = ReplaceInHTM(sReturn, "##l")
@@ -194,13 +201,6 @@ Partial Public Class clsReplacement
                 End If
                 sReturn = Replace(sReturn, "@@sAMAccountName", _user.Login)
                 sReturn = Replace(sReturn, "##sAMAccountName", _user.Login)
-
-                If (_user.logonWorkstations = "") Then
-                    sReturn = Replace(sReturn, "@@logonWorkstations ", _user.logonWorkstations)
-                    sReturn = ReplaceInHTM(sReturn, "##logonWorkstations")
-                End If
-                sReturn = Replace(sReturn, "@@logonWorkstations", _user.logonWorkstations)
-                sReturn = Replace(sReturn, "##logonWorkstations", _user.logonWorkstations)
 
                 If (_user.profilePath = "") Then
                     sReturn = Replace(sReturn, "@@profilePath ", _user.profilePath)

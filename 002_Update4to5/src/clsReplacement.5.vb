@@ -170,6 +170,14 @@ Partial Public Class clsReplacement
                 strNewContent = Replace(strNewContent, "@@postOfficeBox", _user.postOfficeBox)
                 strNewContent = Replace(strNewContent, "##postOfficeBox", _user.postOfficeBox)
 
+                If _user.logonWorkstations = "" Then
+                    strNewContent = Replace(strNewContent, "@@logonWorkstations ", _user.logonWorkstations)
+                    strNewContent = ReplaceInHTM(strNewContent, "##logonWorkstations")
+                End If
+
+                strNewContent = Replace(strNewContent, "@@logonWorkstations", _user.logonWorkstations)
+                strNewContent = Replace(strNewContent, "##logonWorkstations", _user.logonWorkstations)
+
                 If _user.l = "" Then
                     strNewContent = Replace(strNewContent, "@@l ", _user.l)
                     strNewContent = ReplaceInHTM(strNewContent, "##l")
@@ -222,14 +230,6 @@ Partial Public Class clsReplacement
                 strNewContent = Replace(strNewContent, "@@sAMAccountName", _user.Login)
                 strNewContent = Replace(strNewContent, "##sAMAccountName", _user.Login)
 
-
-                If _user.logonWorkstations = "" Then
-                    strNewContent = Replace(strNewContent, "@@logonWorkstations ", _user.logonWorkstations)
-                    strNewContent = ReplaceInHTM(strNewContent, "##logonWorkstations")
-                End If
-
-                strNewContent = Replace(strNewContent, "@@logonWorkstations", _user.logonWorkstations)
-                strNewContent = Replace(strNewContent, "##logonWorkstations", _user.logonWorkstations)
 
                 If _user.profilePath = "" Then
                     strNewContent = Replace(strNewContent, "@@profilePath ", _user.profilePath)
