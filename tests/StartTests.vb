@@ -57,6 +57,8 @@ Public Class StartTests
         StartProgram("")
         Dim login As String = WaitWindow(LoginWindow)
         Assert.NotEmpty(login)
+        Key(login, "ctrl+a")
+        Run("xdotool", "type --window " & login & " Admin").WaitForExit()
         Key(login, "Tab")
         TypeAndReturn(login, "admin")
         Assert.NotEmpty(WaitWindow("^Bitte warten...$"))
@@ -80,6 +82,7 @@ Public Class StartTests
         ' The password tries, each once the window has answered the one before.
         Dim tries As New Queue(Of String)({"wrong", "admin"})
         Dim busy, stillShown As Boolean
+        Dim shownName As String = Nothing
         ui.Run(
             Sub()
                 Using f As New frmLogin
@@ -90,6 +93,8 @@ Public Class StartTests
                                 If busy OrElse tries.Count = 0 OrElse messages.Count < 2 - tries.Count Then Return
                                 busy = True
                                 stillShown = f.Visible
+                                If shownName Is Nothing Then shownName = f.txtUserName.Text
+                                f.txtUserName.Text = "Admin"
                                 f.txtPassword.Text = tries.Dequeue()
                                 f.cmdOK.PerformClick()
                                 busy = False
@@ -100,6 +105,7 @@ Public Class StartTests
                 End Using
             End Sub)
         Assert.Equal({"Wrong username or password."}, messages)
+        Assert.Equal(Environment.UserName, shownName)
         Assert.True(stillShown)
         Assert.True(blnAuthenticated)
         Assert.True(bUsrAdmin)

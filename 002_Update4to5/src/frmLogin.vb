@@ -4,6 +4,8 @@ Imports System.Runtime.InteropServices
 
 Public Class frmLogin
 
+    Private blnUserNamePreset As Boolean
+
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
         Cursor.Current = Cursors.WaitCursor
         ' The name match ignores case, so any spelling of "Admin" takes the stored-password path
@@ -12,8 +14,7 @@ Public Class frmLogin
             Try
 
                 Dim StrSQL As String = "Select * from Preferences"
-                ' The password is compared untrimmed and exactly, unlike the directory path, which
-                ' trims both fields.
+                ' The password is compared untrimmed and exactly, as in the directory path below.
                 If txtPassword.Text = cSettings.AdminPass Then
                     bUsrAdmin = True
                     blnAuthenticated = True
@@ -36,9 +37,9 @@ Public Class frmLogin
         Else
             ' An empty OtherLoginDomain means the current machine's domain is used.
             If OtherLoginDomain = String.Empty Then
-                blnAuthenticated = AuthenticateUser(modActiveDirectory.GetDomainName, txtUserName.Text.Trim, txtPassword.Text.Trim)
+                blnAuthenticated = AuthenticateUser(modActiveDirectory.GetDomainName, txtUserName.Text.Trim, txtPassword.Text)
             Else
-                blnAuthenticated = AuthenticateUser(OtherLoginDomain, txtUserName.Text.Trim, txtPassword.Text.Trim)
+                blnAuthenticated = AuthenticateUser(OtherLoginDomain, txtUserName.Text.Trim, txtPassword.Text)
             End If
             bUsrAdmin = False ' Even if Authentication failed, this Bit Must be 0
 
@@ -67,9 +68,9 @@ Public Class frmLogin
 
     Public Function Init() As Boolean
 
-        ' In English, frmLogin_Load later replaces this with "Admin" when Init runs before the
-        ' form is first shown.
+        ' If this runs before the form loads, the English branch of SetLanguage keeps this name.
         txtUserName.Text = Environment.UserName
+        blnUserNamePreset = True
     End Function
 
     Private Sub frmLogin_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -85,7 +86,7 @@ Public Class frmLogin
             Me.Label1.Text = "User"
             Me.Label2.Text = "Password"
             Me.lblAuthenticated.Text = "False"
-            Me.txtUserName.Text = "Admin"
+            If Not blnUserNamePreset Then Me.txtUserName.Text = "Admin"
         Else
             Me.Text = "Anmelden --- CI-OoF Update 4 -> 5"
             Me.cmdCancel.Text = "Abbrechen"
