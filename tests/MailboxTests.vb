@@ -95,7 +95,7 @@ Public Class MailboxTests
         Dim text As String = "Bin weg" & Environment.NewLine & "Gruss"
         oof.ExternalReply.Message = text
         res.SetOofSettings(oof)
-        Dim html As String = "<div><font face=Arial size= 2>Bin weg<br>Gruss</font></div>"
+        Dim html As String = "<div><font face=""Arial"" size= 2>Bin weg<br>Gruss</font></div>"
         Assert.Equal(html, cWS.WebServiceGet(Anna).ExternalReply.Message)
         Assert.Equal(html, cWS.WebServiceGet(Anna).InternalReply.Message)
         Assert.Equal(Anna, res.GetReadUserMailbox())

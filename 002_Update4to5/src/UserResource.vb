@@ -149,10 +149,10 @@ Public Class UserResource
 
             Dim myFontString As String
             myFontString = String.Empty
-            ' The size is used only when a face is set. Values go in unquoted, e.g. face Arial and
-            ' size 2 give "<font face=Arial size= 2>".
+            ' The size is used only when a face is set, e.g. face Arial and size 2 give
+            ' "<font face="Arial" size= 2>".
             If Not String.IsNullOrEmpty(myFontFace) Then
-                myFontString = "<font face=" & myFontFace
+                myFontString = "<font face=""" & myFontFace & """"
                 If Not String.IsNullOrEmpty(myFontSize) Then
                     myFontString = myFontString & " size= " & myFontSize
                 End If
