@@ -59,10 +59,10 @@ Partial Public Class clsWebService
                     sURL = autodiscoverURL
                 End If
 
-                ' Only builds a new service when none exists and the URL differs from
-                ' CurrentServer. When a service already exists, nothing is rebuilt, sessionCreated
+                ' Builds a new service when none exists or the URL differs from CurrentServer.
+                ' When a service for the same URL exists, nothing is rebuilt, sessionCreated
                 ' stays False, and the version mapping below is skipped.
-                If ewsService Is Nothing And Me.CurrentServer <> sURL Then
+                If ewsService Is Nothing OrElse Me.CurrentServer <> sURL Then
                     Me.CurrentServer = sURL
 
                     ewsService = New Independentsoft.Exchange.Service(sURL, credentials)
@@ -78,8 +78,8 @@ Partial Public Class clsWebService
                     If ewsMailbox Is Nothing Then
                         ewsMailbox = New Mailbox(sMailbox)
                         If DebugMode Then TraceUtils.WriteLine("DEFCRED 3")
-                        sessionCreated = True
                     End If
+                    sessionCreated = True
                 End If
 
 
@@ -125,16 +125,17 @@ Partial Public Class clsWebService
                     If ewsMailbox Is Nothing Then
                         ewsMailbox = New Mailbox(sMailbox)
                         If DebugMode Then TraceUtils.WriteLine("NWCRED 3")
-                        sessionCreated = True
                     End If
+                    sessionCreated = True
                 End If
             End If
 
             If sessionCreated Then
                 If WorkModeEWSOnly Then
-                    ' Runs before the version mapping and overwrites CurrentServer with the
-                    ' service mailbox URL.
+                    ' Runs before the version mapping; CurrentServer keeps the user session's URL.
+                    Dim sUserServer As String = Me.CurrentServer
                     InitServiceMailbox()  'needed to connect to service for required rights on public folder
+                    Me.CurrentServer = sUserServer
                 End If
 
                 Try
