@@ -13,8 +13,8 @@ Partial Public Class clsWebService
     ''' <summary>
     ''' Looks up the contact whose first e-mail address equals sUserMail and rebuilds the User from
     ''' the encrypted XML in its plain-text body. When several contacts match, each overwrites the
-    ''' previous one, so the last Contact in the result list wins. With no match, or after a
-    ''' ServiceRequestException or WebException, the function returns Nothing.
+    ''' previous one, so the last Contact in the result list wins. With no match the function
+    ''' returns Nothing; a ServiceRequestException or WebException is rethrown as an Exception.
     ''' </summary>
     Public Function Service_Contact_Read(ByVal sUserMail As String) As User
 
@@ -59,11 +59,10 @@ Partial Public Class clsWebService
         Catch ex As ServiceRequestException
             Console.WriteLine("Error: " + ex.Message)
             Console.WriteLine("Error: " + ex.XmlMessage)
-            ' Blocks until console input arrives, then the function ends and returns Nothing.
-            Console.Read()
+            Throw New System.Exception(ex.Message.ToString)
         Catch ex As System.Net.WebException
             Console.WriteLine("Error: " + ex.Message)
-            Console.Read()
+            Throw New System.Exception(ex.Message.ToString)
         End Try
     End Function
 #End Region
