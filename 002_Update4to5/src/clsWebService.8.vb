@@ -30,9 +30,9 @@ Partial Public Class clsWebService
         Try
 
             Dim aFindItemResponse As Exchange.FindItemResponse
-            ' The search runs on the Contacts folder of the service's own mailbox. It matches the
-            ' fixed address exactly on Email1Address.
-            aFindItemResponse = myServiceService.FindItem(Exchange.StandardFolder.Contacts, Exchange.ContactPropertyPath.AllPropertyPaths, isEqualTo)
+            ' The search runs on the Contacts folder of the EWSMail mailbox, where the list is
+            ' stored. It matches the fixed address exactly on Email1Address.
+            aFindItemResponse = myServiceService.FindItem(impersonatedCaleendarId, Exchange.ContactPropertyPath.AllPropertyPaths, isEqualTo)
 
             For i As Integer = 0 To aFindItemResponse.Items.Count - 1
                 If TypeOf aFindItemResponse.Items.Item(i) Is Exchange.Contact Then
@@ -132,7 +132,7 @@ Partial Public Class clsWebService
         Dim aAppointment As Exchange.Appointment
         Try
             aAppointment = myServiceService.GetAppointment(ExchangeID)
-            If TypeOf aAppointment.BodyPlainText Is String And Not aAppointment.BodyPlainText Is Nothing Then
+            If Not String.IsNullOrEmpty(aAppointment.BodyPlainText) Then
                 aRet = xmlService_XmlToAppointment(aAppointment.BodyPlainText)
             Else
                 If TypeOf aAppointment.Body.Text Is String And Not aAppointment.Body.Text Is Nothing Then
