@@ -20,7 +20,7 @@ Partial Public Class clsWebService
             ' IsEqualTo matches only entries whose Email1Address is exactly the settings key;
             ' template and group entries use other keys and are never picked up here.
             Dim whereSummaryIsEqualToTestInOOF As New Independentsoft.Exchange.IsEqualTo(Independentsoft.Exchange.ContactPropertyPath.Email1Address, sSettingsIdentifierEmail)
-            Dim defaultCalendarItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(Independentsoft.Exchange.StandardFolder.Contacts, Independentsoft.Exchange.ContactPropertyPath.AllPropertyPaths, whereSummaryIsEqualToTestInOOF)
+            Dim defaultCalendarItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(defaultCalendarFolder, Independentsoft.Exchange.ContactPropertyPath.AllPropertyPaths, whereSummaryIsEqualToTestInOOF)
 
             ' Each matching contact is fetched again by ItemId and its plain-text body is handed
             ' to xmlService_XmlToMainSettings, so with several matches each one is applied in
@@ -85,12 +85,15 @@ Partial Public Class clsWebService
             Dim i As Integer = 0
             Do
                 Dim defaultCalendarItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(defaultCalendarFolder, Independentsoft.Exchange.AppointmentPropertyPath.AllPropertyPaths, whereSummaryIsEqualToTestInOOF, New Independentsoft.Exchange.IndexedPageView(i, Independentsoft.Exchange.IndexBasePoint.Beginning, 100))
+                Dim iDeleted As Integer = 0
                 For i2 As Integer = 0 To defaultCalendarItems.Items.Count - 1
                     If TypeOf defaultCalendarItems.Items(i2) Is Independentsoft.Exchange.Contact Then
+                        myServiceService.DeleteItem(defaultCalendarItems.Items(i2).ItemId, Independentsoft.Exchange.DeleteType.HardDelete)
+                        iDeleted += 1
                     End If
                 Next
                 If defaultCalendarItems.IndexedPagingOffset < CType(defaultCalendarItems.TotalItemsInView, Integer) Then
-                    i = defaultCalendarItems.IndexedPagingOffset
+                    i = defaultCalendarItems.IndexedPagingOffset - iDeleted
                     RaiseEvent BgwInfo(defaultCalendarItems.IndexedPagingOffset, defaultCalendarItems.TotalItemsInView)
                 Else
                     Exit Do
@@ -221,9 +224,7 @@ Partial Public Class clsWebService
     End Function
 
     ''' <summary>
-    ''' Adds one template entry. Nothing existing is removed first, so calling it twice for the same
-    ''' name leaves two entries; Service_Template_Upload_All avoids this by deleting all templates
-    ''' beforehand.
+    ''' Adds one template entry. An existing entry of the same name is replaced.
     ''' </summary>
     Public Function Service_Template_Create(ByVal sTemplateName As String, content As String) As Boolean
 
@@ -290,7 +291,7 @@ Partial Public Class clsWebService
 
     ''' <summary>
     ''' Returns the plain-text body of the first matching template. It returns Nothing when no entry
-    ''' matches or when the service or HTTP call fails.
+    ''' matches; service and HTTP errors are rethrown.
     ''' </summary>
     Public Function Service_Template_Read(ByVal sTemplateName As String) As String
 
@@ -310,7 +311,7 @@ Partial Public Class clsWebService
         Try
 
             Dim whereSummaryIsEqualToTestInOOF As New Independentsoft.Exchange.IsEqualTo(Independentsoft.Exchange.ContactPropertyPath.Email1Address, sSettingsIdentifierEmail)
-            Dim defaultCalendarItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(Independentsoft.Exchange.StandardFolder.Contacts, Independentsoft.Exchange.ContactPropertyPath.AllPropertyPaths, whereSummaryIsEqualToTestInOOF)
+            Dim defaultCalendarItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(defaultCalendarFolder, Independentsoft.Exchange.ContactPropertyPath.AllPropertyPaths, whereSummaryIsEqualToTestInOOF)
 
             For i As Integer = 0 To defaultCalendarItems.Items.Count - 1
                 If TypeOf defaultCalendarItems.Items(i) Is Independentsoft.Exchange.Contact Then
@@ -325,10 +326,10 @@ Partial Public Class clsWebService
         Catch serviceException As Independentsoft.Exchange.ServiceRequestException
             Console.WriteLine("Error: " + serviceException.Message)
             Console.WriteLine("Error: " + serviceException.XmlMessage)
-            Console.Read()
+            Throw New Exception(serviceException.Message.ToString)
         Catch httpException As System.Net.WebException
             Console.WriteLine("Error: " + httpException.Message)
-            Console.Read()
+            Throw New Exception(httpException.Message.ToString)
         End Try
 
         Return ReadFields
@@ -360,6 +361,7 @@ Partial Public Class clsWebService
             Dim i As Integer = 0
             Do
                 Dim TemplateItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(WorkingDefaultCalendarFolder, Independentsoft.Exchange.AppointmentPropertyPath.AllPropertyPaths, filter, New Independentsoft.Exchange.IndexedPageView(i, Independentsoft.Exchange.IndexBasePoint.Beginning, 100))
+                Dim iDeleted As Integer = 0
                 For i2 As Integer = 0 To TemplateItems.Items.Count - 1
                     If TypeOf TemplateItems.Items(i2) Is Independentsoft.Exchange.Contact Then
 
@@ -367,11 +369,12 @@ Partial Public Class clsWebService
                         ' Items.
                         ResponseItems = myServiceService.DeleteItem(TemplateItems.Items(i2).ItemId, Independentsoft.Exchange.DeleteType.HardDelete)
                         result = True
+                        iDeleted += 1
                     End If
                 Next
 
                 If TemplateItems.IndexedPagingOffset < CType(TemplateItems.TotalItemsInView, Integer) Then
-                    i = TemplateItems.IndexedPagingOffset
+                    i = TemplateItems.IndexedPagingOffset - iDeleted
                     RaiseEvent BgwInfo(TemplateItems.IndexedPagingOffset, TemplateItems.TotalItemsInView)
                 Else
                     Exit Do
@@ -411,17 +414,19 @@ Partial Public Class clsWebService
             Dim i As Integer = 0
             Do
                 Dim TemplateItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(WorkingDefaultCalendarFolder, Independentsoft.Exchange.AppointmentPropertyPath.AllPropertyPaths, filter, New Independentsoft.Exchange.IndexedPageView(i, Independentsoft.Exchange.IndexBasePoint.Beginning, 100))
+                Dim iDeleted As Integer = 0
                 For i2 As Integer = 0 To TemplateItems.Items.Count - 1
                     If TypeOf TemplateItems.Items(i2) Is Independentsoft.Exchange.Contact Then
                         ResponseItems = myServiceService.DeleteItem(TemplateItems.Items(i2).ItemId, Independentsoft.Exchange.DeleteType.HardDelete)
+                        iDeleted += 1
                     End If
                 Next
 
-                ' Paging uses 100 items per view. With 250 matches the views start at 0, 100 and
-                ' 200. BgwInfo reports (100, 250) and then (200, 250), and the loop ends once the
-                ' offset reaches 250.
+                ' Paging uses 100 items per view. Matches found are deleted, so the next offset is
+                ' reduced by the number removed: with 250 matches every view starts at 0, BgwInfo
+                ' reports (100, 250) and then (100, 150), and the loop ends with the last 50.
                 If TemplateItems.IndexedPagingOffset < CType(TemplateItems.TotalItemsInView, Integer) Then
-                    i = TemplateItems.IndexedPagingOffset
+                    i = TemplateItems.IndexedPagingOffset - iDeleted
                     RaiseEvent BgwInfo(TemplateItems.IndexedPagingOffset, TemplateItems.TotalItemsInView)
                 Else
                     Exit Do
