@@ -25,7 +25,7 @@ Partial Public Class clsWebService
 
         Try
             Dim myFolder As FindItemResponse = myServiceService.FindItem( _
-               StandardFolder.Contacts, _
+               SharedMailboxFolderId, _
                ContactPropertyPath.AllPropertyPaths, _
                RstFindGroup)
 
