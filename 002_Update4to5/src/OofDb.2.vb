@@ -528,6 +528,7 @@ Module OofDb
 
                     Catch ex As System.Exception
                         TraceUtils.WriteLine("ERROR MBox MakeDataBaseUpdate oofdb 18a: " + ex.ToString)
+                        If rdr IsNot Nothing AndAlso Not rdr.IsClosed Then rdr.Close()
                     End Try
                     Command.CommandText = "Update Preferences Set dbVersion= 18 WHERE id = 1"
                     Command.ExecuteNonQuery()
@@ -587,6 +588,7 @@ Module OofDb
                         Command.ExecuteNonQuery()
                     Catch ex As System.Exception
                         TraceUtils.WriteLine("ERROR MBox MakeDataBaseUpdate oofdb 19a: " + ex.ToString)
+                        If rdr IsNot Nothing AndAlso Not rdr.IsClosed Then rdr.Close()
                     End Try
                     Command.CommandText = "Update Preferences Set dbVersion= 19 WHERE id = 1"
                     Command.ExecuteNonQuery()
