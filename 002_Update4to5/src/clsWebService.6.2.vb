@@ -121,6 +121,8 @@ Partial Public Class clsWebService
                                         added = True
                                         oofAppointments.Add(oofAppointmentOcc)
                                     End If
+                                Catch ex As WebException
+                                    Throw
                                 Catch ex As Exception
                                     ' The first index that cannot be fetched ends the expansion,
                                     ' which is how the end of the series is found.
