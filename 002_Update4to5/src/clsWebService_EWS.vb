@@ -13,9 +13,8 @@ Partial Public Class clsWebService
     ''' <summary>
     ''' Reads the user list from the hidden contact whose Email1Address is the marker address below.
     ''' If several contacts match, each body is parsed in turn and only the list from the last one
-    ''' is returned. On a service or network error nothing is thrown: the error is written to the
-    ''' console, which then waits for input, and the function returns Nothing rather than an empty
-    ''' list.
+    ''' is returned. A service or network error is written to the console and rethrown as an
+    ''' Exception.
     ''' </summary>
     Function Service_TempOofUsers_Read_All() As List(Of String)
         If Me.myServiceService Is Nothing Then
@@ -34,7 +33,7 @@ Partial Public Class clsWebService
 
         Try
 
-            Dim response As FindItemResponse = myServiceService.FindItem(StandardFolder.Contacts, ContactPropertyPath.AllPropertyPaths, filter)
+            Dim response As FindItemResponse = myServiceService.FindItem(contactsID, ContactPropertyPath.AllPropertyPaths, filter)
 
             For I As Integer = 0 To response.Items.Count - 1
                 If TypeOf response.Items(I) Is Contact Then
@@ -51,12 +50,12 @@ Partial Public Class clsWebService
 
             Console.WriteLine("Error: " & ex.Message)
             Console.WriteLine("Error: " & ex.XmlMessage)
-            Console.Read()
+            Throw New Exception(ex.Message.ToString)
 
         Catch myWebEx As System.Net.WebException
 
             Console.WriteLine("Error: " & myWebEx.Message)
-            Console.Read()
+            Throw New Exception(myWebEx.Message.ToString)
 
         End Try
     End Function
