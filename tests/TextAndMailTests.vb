@@ -39,6 +39,7 @@ Public Class TextAndMailTests
         Dim text As String = String.Join(vbCrLf, {
             "@@givenName @@sn is away from @@ooffrom to @@oofto (@@personalInfo).",
             "Pager: ##pager",
+            "PCs: ##logonWorkstations",
             "Region: @@xData1",
             "##oofforwardtrue Mail goes to @@oofforwarddisplayName.",
             "##oofforwardfalse Mail is @@oofforwardornot forwarded.",
@@ -51,6 +52,8 @@ Public Class TextAndMailTests
             " Mail is nicht forwarded.",
             "Back March/März 2024-03-14",
             " Inside"}), anna.ReplaceTextVariables(text, New List(Of UserPropertiesInfo) From {away, nextAway}, New ForwardInfo, away, False))
+        ' An empty field's line is dropped also when it is the first.
+        Assert.Equal("Hi", anna.ReplaceTextVariables("##pager Pager" & vbCrLf & "Hi", New List(Of UserPropertiesInfo) From {away}, New ForwardInfo, away, False))
 
         ' One day (a Friday): oofAt, back on Monday; mail forwarded to Bernd Vogel; for outside.
         Dim oneDay As New UserPropertiesInfo With {.From = #3/15/2024#, .To = #3/15/2024#}
