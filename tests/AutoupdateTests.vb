@@ -84,11 +84,13 @@ Public Class AutoupdateTests
 
     <Fact>
     Public Sub ShowsUsageAndLogsMistakes()
-        ' No arguments: the usage message; the program ends when it is closed.
-        Using p = StartAutoupdate("")
-            PressReturn(WaitWindow("^Acme Updater - ERROR"))
-            Assert.True(p.WaitForExit(10000))
-        End Using
+        ' No arguments, or FROM alone: the usage message; the program ends when it is closed.
+        For Each args In {"", Work}
+            Using p = StartAutoupdate(args)
+                PressReturn(WaitWindow("^Acme Updater - ERROR"))
+                Assert.True(p.WaitForExit(10000))
+            End Using
+        Next
 
         ' FROM missing, Autoupdate.txt not a number, APP missing.
         Dim dst = Path.Combine(Work, "to")
