@@ -37,6 +37,10 @@ Public Class ServiceStorageTests
         Assert.True(ws.Service_Template_Delete_Single("A.HTM"))
         Assert.False(ws.Service_Template_Delete_Single("a.htm"))
         Assert.Equal({"b.txt"}, ws.Service_Template_List_All())
+        ' More templates than one page of the search: the upload still removes them all.
+        For n As Integer = 1 To 150
+            ws.Service_Template_Create("t" & n & ".txt", "Away.")
+        Next
 
         Directory.CreateDirectory(folder & "tpl")
         File.WriteAllText(folder & "tpl/c.txt", "Back soon.")
