@@ -1,6 +1,6 @@
 Imports Update4to5
 
-' Issue 3: the version 1 database of ci-oof.sql lifted to version 30 by MakeDataBaseUpdate.
+' The version 1 database of ci-oof.sql lifted to version 30 by MakeDataBaseUpdate.
 Public Class DatabaseTests
     Implements IDisposable
 

@@ -6,7 +6,7 @@ Imports System.Threading
 Imports System.Windows.Forms
 Imports Update4to5
 
-' Issue 6: directory login and ADController's lookups, lists and writes against the Active
+' Directory login and ADController's lookups, lists and writes against the Active
 ' Directory stand-in (stubs/ActiveDirectory, directory.ldif), started by the fixture.
 Public Class DirectoryTests
     Implements IClassFixture(Of DirectoryServer), IDisposable

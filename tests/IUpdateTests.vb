@@ -9,7 +9,7 @@ Imports System.Threading
 Imports System.Windows.Forms
 Imports Update4to5
 
-' Issue 5: the internet update window against the download server stand-in
+' The internet update window against the download server stand-in
 ' (stubs/DownloadServer), reached through the window's own proxy fields.
 Public Class IUpdateTests
     Implements IDisposable

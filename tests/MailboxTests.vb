@@ -7,7 +7,7 @@ Imports System.Threading
 Imports Independentsoft.Exchange
 Imports Update4to5
 
-' Issue 7: one user's mailbox through clsWebService and UserResource on the Exchange stand-in
+' One user's mailbox through clsWebService and UserResource on the Exchange stand-in
 ' (a fresh store for each test) and the directory stand-in: out-of-office, GAL, rules, mailbox
 ' reading, schedule entries.
 Public Class MailboxTests

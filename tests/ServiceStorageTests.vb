@@ -2,7 +2,7 @@ Imports Independentsoft.Exchange
 Imports Update4to5
 Imports Update4to5.DB
 
-' Issue 4: the storage calls of clsWebService on the Exchange stand-in, each test from an empty
+' The storage calls of clsWebService on the Exchange stand-in, each test from an empty
 ' store. The service account's user name holds "@", so it is the service mailbox itself.
 Public Class ServiceStorageTests
     Implements IDisposable

@@ -5,7 +5,7 @@ Imports System.Threading
 Imports System.Windows.Forms
 Imports Update4to5
 
-' Issue 3: the start of Update4to5 (EntryPoint.Main): configuration, database, login, switches.
+' The start of Update4to5 (EntryPoint.Main): configuration, database, login, switches.
 ' The end-to-end jobs run the built exe from a folder of its own (configuration, database, backup
 ' and log land there; HOME there keeps Mono's registry apart) on an X server of its own, with the
 ' directory stand-in the configuration's ADController points at.

@@ -4,7 +4,7 @@ Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports Update4to5
 
-' Issue 8: out-of-office texts with template variables, the helpers of modConvert4to5, the mail
+' Out-of-office texts with template variables, the helpers of modConvert4to5, the mail
 ' report (Debian's python3-aiosmtpd as the mail server) and the version 4 configuration file.
 Public Class TextAndMailTests
     Implements IClassFixture(Of DirectoryServer)

@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports Independentsoft.Exchange
 Imports Update4to5
 
-' Issue 4: the update window (frmMain) moves the version 4 settings, templates, groups and users
+' The update window (frmMain) moves the version 4 settings, templates, groups and users
 ' into the service mailbox on the Exchange stand-in and writes the version 5 configuration.
 Public Class UpdateWindowTests
     Implements IDisposable
