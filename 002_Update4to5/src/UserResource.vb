@@ -736,9 +736,9 @@ Public Class UserResource
     End Sub
 
     Public Sub ResetOoFRules()
-        Dim xxx As String
-        xxx = Path.GetTempFileName
-        File.Delete(xxx)
+        Dim tempFile As String
+        tempFile = Path.GetTempFileName
+        File.Delete(tempFile)
 
         'MYNEW
         Dim poTimeConstraint As New Dictionary(Of String, String)

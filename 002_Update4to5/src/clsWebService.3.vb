@@ -9,7 +9,7 @@ Partial Public Class clsWebService
         If myServiceService Is Nothing Then InitServiceMailbox()
 
         Dim mailbox As Independentsoft.Exchange.Mailbox = New Independentsoft.Exchange.Mailbox(cSettings.EWSMail)
-        Dim defaultCalendarFolder As Independentsoft.Exchange.StandardFolderId = New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Contacts, mailbox)
+        Dim defaultContactsFolder As Independentsoft.Exchange.StandardFolderId = New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Contacts, mailbox)
 
         ' Service_Settings_Create writes under this same key; both values must stay identical or
         ' the settings are never found again.
@@ -20,14 +20,14 @@ Partial Public Class clsWebService
             ' IsEqualTo matches only entries whose Email1Address is exactly the settings key;
             ' template and group entries use other keys and are never picked up here.
             Dim whereSummaryIsEqualToTestInOOF As New Independentsoft.Exchange.IsEqualTo(Independentsoft.Exchange.ContactPropertyPath.Email1Address, sSettingsIdentifierEmail)
-            Dim defaultCalendarItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(defaultCalendarFolder, Independentsoft.Exchange.ContactPropertyPath.AllPropertyPaths, whereSummaryIsEqualToTestInOOF)
+            Dim defaultContactsItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(defaultContactsFolder, Independentsoft.Exchange.ContactPropertyPath.AllPropertyPaths, whereSummaryIsEqualToTestInOOF)
 
             ' Each matching contact is fetched again by ItemId and its plain-text body is handed
             ' to xmlService_XmlToMainSettings, so with several matches each one is applied in
             ' turn.
-            For i As Integer = 0 To defaultCalendarItems.Items.Count - 1
-                If TypeOf defaultCalendarItems.Items(i) Is Independentsoft.Exchange.Contact Then
-                    Dim NewContact As Independentsoft.Exchange.Contact = myServiceService.GetContact(defaultCalendarItems.Items(i).ItemId)
+            For i As Integer = 0 To defaultContactsItems.Items.Count - 1
+                If TypeOf defaultContactsItems.Items(i) Is Independentsoft.Exchange.Contact Then
+                    Dim NewContact As Independentsoft.Exchange.Contact = myServiceService.GetContact(defaultContactsItems.Items(i).ItemId)
                     Console.WriteLine("GivenName = " + NewContact.GivenName)
                     Console.WriteLine("Surname = " + NewContact.Surname)
                     Console.WriteLine("CompanyName = " + NewContact.CompanyName)
@@ -45,7 +45,7 @@ Partial Public Class clsWebService
 
             ' True means at least one entry matched the key. False covers both "no settings stored
             ' yet" and a service or HTTP failure, so callers cannot tell them apart.
-            If defaultCalendarItems.Items.Count = 0 Then
+            If defaultContactsItems.Items.Count = 0 Then
                 Return False
             Else
                 Return True
@@ -73,7 +73,7 @@ Partial Public Class clsWebService
             If myServiceService Is Nothing Then InitServiceMailbox()
 
             Dim mailbox As Independentsoft.Exchange.Mailbox = New Independentsoft.Exchange.Mailbox(cSettings.EWSMail)
-            Dim defaultCalendarFolder As Independentsoft.Exchange.StandardFolderId = New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Contacts, mailbox)
+            Dim defaultContactsFolder As Independentsoft.Exchange.StandardFolderId = New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Contacts, mailbox)
 
             Dim SettingsIdentifierEmail As String = "_ci-oof-service@defaultdomain.com"
             ' Runs before the new entry is written, with the same key that Service_Settings_Read
@@ -84,17 +84,17 @@ Partial Public Class clsWebService
 
             Dim i As Integer = 0
             Do
-                Dim defaultCalendarItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(defaultCalendarFolder, Independentsoft.Exchange.AppointmentPropertyPath.AllPropertyPaths, whereSummaryIsEqualToTestInOOF, New Independentsoft.Exchange.IndexedPageView(i, Independentsoft.Exchange.IndexBasePoint.Beginning, 100))
+                Dim defaultContactsItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(defaultContactsFolder, Independentsoft.Exchange.AppointmentPropertyPath.AllPropertyPaths, whereSummaryIsEqualToTestInOOF, New Independentsoft.Exchange.IndexedPageView(i, Independentsoft.Exchange.IndexBasePoint.Beginning, 100))
                 Dim iDeleted As Integer = 0
-                For i2 As Integer = 0 To defaultCalendarItems.Items.Count - 1
-                    If TypeOf defaultCalendarItems.Items(i2) Is Independentsoft.Exchange.Contact Then
-                        myServiceService.DeleteItem(defaultCalendarItems.Items(i2).ItemId, Independentsoft.Exchange.DeleteType.HardDelete)
+                For i2 As Integer = 0 To defaultContactsItems.Items.Count - 1
+                    If TypeOf defaultContactsItems.Items(i2) Is Independentsoft.Exchange.Contact Then
+                        myServiceService.DeleteItem(defaultContactsItems.Items(i2).ItemId, Independentsoft.Exchange.DeleteType.HardDelete)
                         iDeleted += 1
                     End If
                 Next
-                If defaultCalendarItems.IndexedPagingOffset < CType(defaultCalendarItems.TotalItemsInView, Integer) Then
-                    i = defaultCalendarItems.IndexedPagingOffset - iDeleted
-                    RaiseEvent BgwInfo(defaultCalendarItems.IndexedPagingOffset, defaultCalendarItems.TotalItemsInView)
+                If defaultContactsItems.IndexedPagingOffset < CType(defaultContactsItems.TotalItemsInView, Integer) Then
+                    i = defaultContactsItems.IndexedPagingOffset - iDeleted
+                    RaiseEvent BgwInfo(defaultContactsItems.IndexedPagingOffset, defaultContactsItems.TotalItemsInView)
                 Else
                     Exit Do
                 End If
@@ -116,7 +116,7 @@ Partial Public Class clsWebService
             ' read back from its plain-text form.
             ServiceSettings.Body = New Independentsoft.Exchange.Body(BodyContent)
             ServiceSettings.Body.Type = Independentsoft.Exchange.BodyType.HTML
-            Dim NewItemId As Independentsoft.Exchange.ItemId = myServiceService.CreateItem(ServiceSettings, defaultCalendarFolder)
+            Dim NewItemId As Independentsoft.Exchange.ItemId = myServiceService.CreateItem(ServiceSettings, defaultContactsFolder)
 
             Return True
 
@@ -233,7 +233,7 @@ Partial Public Class clsWebService
             If myServiceService Is Nothing Then InitServiceMailbox()
 
             Dim mailbox As Independentsoft.Exchange.Mailbox = New Independentsoft.Exchange.Mailbox(cSettings.EWSMail)
-            Dim defaultCalendarFolder As Independentsoft.Exchange.StandardFolderId = New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Contacts, mailbox)
+            Dim defaultContactsFolder As Independentsoft.Exchange.StandardFolderId = New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Contacts, mailbox)
 
             Dim Templatename2 As String = sTemplateName
             ' Strips any directory part so a full path and a bare file name map to the same key,
@@ -249,15 +249,15 @@ Partial Public Class clsWebService
             Dim whereSummaryIsEqualToTestInOOF As New Independentsoft.Exchange.IsEqualTo(Independentsoft.Exchange.ContactPropertyPath.Email1Address, sSettingsIdentifierEmail)
             Dim i As Integer = 0
             Do
-                Dim defaultCalendarItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(defaultCalendarFolder, Independentsoft.Exchange.AppointmentPropertyPath.AllPropertyPaths, whereSummaryIsEqualToTestInOOF, New Independentsoft.Exchange.IndexedPageView(i, Independentsoft.Exchange.IndexBasePoint.Beginning, 100))
-                For i2 As Integer = 0 To defaultCalendarItems.Items.Count - 1
-                    If TypeOf defaultCalendarItems.Items(i2) Is Independentsoft.Exchange.Contact Then
+                Dim defaultContactsItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(defaultContactsFolder, Independentsoft.Exchange.AppointmentPropertyPath.AllPropertyPaths, whereSummaryIsEqualToTestInOOF, New Independentsoft.Exchange.IndexedPageView(i, Independentsoft.Exchange.IndexBasePoint.Beginning, 100))
+                For i2 As Integer = 0 To defaultContactsItems.Items.Count - 1
+                    If TypeOf defaultContactsItems.Items(i2) Is Independentsoft.Exchange.Contact Then
                     End If
                 Next
 
-                If defaultCalendarItems.IndexedPagingOffset < CType(defaultCalendarItems.TotalItemsInView, Integer) Then
-                    i = defaultCalendarItems.IndexedPagingOffset
-                    RaiseEvent BgwInfo(defaultCalendarItems.IndexedPagingOffset, defaultCalendarItems.TotalItemsInView)
+                If defaultContactsItems.IndexedPagingOffset < CType(defaultContactsItems.TotalItemsInView, Integer) Then
+                    i = defaultContactsItems.IndexedPagingOffset
+                    RaiseEvent BgwInfo(defaultContactsItems.IndexedPagingOffset, defaultContactsItems.TotalItemsInView)
                 Else
                     Exit Do
                 End If
@@ -274,7 +274,7 @@ Partial Public Class clsWebService
             ServiceSettings.Body = New Independentsoft.Exchange.Body(content)
             ServiceSettings.Body.Type = Independentsoft.Exchange.BodyType.HTML
 
-            Dim NewItemId As Independentsoft.Exchange.ItemId = myServiceService.CreateItem(ServiceSettings, defaultCalendarFolder)
+            Dim NewItemId As Independentsoft.Exchange.ItemId = myServiceService.CreateItem(ServiceSettings, defaultContactsFolder)
 
             Return True
 
@@ -300,7 +300,7 @@ Partial Public Class clsWebService
         If myServiceService Is Nothing Then InitServiceMailbox()
 
         Dim mailbox As Independentsoft.Exchange.Mailbox = New Independentsoft.Exchange.Mailbox(cSettings.EWSMail)
-        Dim defaultCalendarFolder As Independentsoft.Exchange.StandardFolderId = New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Contacts, mailbox)
+        Dim defaultContactsFolder As Independentsoft.Exchange.StandardFolderId = New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Contacts, mailbox)
         Dim Templatename2 As String = sTemplateName
         If sTemplateName.LastIndexOf("\") > -1 Then
             Templatename2 = sTemplateName.Substring(sTemplateName.LastIndexOf("\") + 1)
@@ -311,11 +311,11 @@ Partial Public Class clsWebService
         Try
 
             Dim whereSummaryIsEqualToTestInOOF As New Independentsoft.Exchange.IsEqualTo(Independentsoft.Exchange.ContactPropertyPath.Email1Address, sSettingsIdentifierEmail)
-            Dim defaultCalendarItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(defaultCalendarFolder, Independentsoft.Exchange.ContactPropertyPath.AllPropertyPaths, whereSummaryIsEqualToTestInOOF)
+            Dim defaultContactsItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(defaultContactsFolder, Independentsoft.Exchange.ContactPropertyPath.AllPropertyPaths, whereSummaryIsEqualToTestInOOF)
 
-            For i As Integer = 0 To defaultCalendarItems.Items.Count - 1
-                If TypeOf defaultCalendarItems.Items(i) Is Independentsoft.Exchange.Contact Then
-                    Dim NewContact As Independentsoft.Exchange.Contact = myServiceService.GetContact(defaultCalendarItems.Items(i).ItemId)
+            For i As Integer = 0 To defaultContactsItems.Items.Count - 1
+                If TypeOf defaultContactsItems.Items(i) Is Independentsoft.Exchange.Contact Then
+                    Dim NewContact As Independentsoft.Exchange.Contact = myServiceService.GetContact(defaultContactsItems.Items(i).ItemId)
 
                     ReadFields = NewContact.BodyPlainText
                     ' With duplicate entries under one key, only the first returned is read.
@@ -348,7 +348,7 @@ Partial Public Class clsWebService
 
             If myServiceService Is Nothing Then InitServiceMailbox()
             Dim mailbox As Independentsoft.Exchange.Mailbox = New Independentsoft.Exchange.Mailbox(cSettings.EWSMail)
-            Dim WorkingDefaultCalendarFolder As Independentsoft.Exchange.StandardFolderId = New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Contacts, mailbox)
+            Dim WorkingDefaultContactsFolder As Independentsoft.Exchange.StandardFolderId = New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Contacts, mailbox)
 
             ' The name is not stripped of a directory part here, so it must be the bare file name
             ' as stored, as returned by Service_Template_List_All. The prefixed match on the full
@@ -360,7 +360,7 @@ Partial Public Class clsWebService
 
             Dim i As Integer = 0
             Do
-                Dim TemplateItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(WorkingDefaultCalendarFolder, Independentsoft.Exchange.AppointmentPropertyPath.AllPropertyPaths, filter, New Independentsoft.Exchange.IndexedPageView(i, Independentsoft.Exchange.IndexBasePoint.Beginning, 100))
+                Dim TemplateItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(WorkingDefaultContactsFolder, Independentsoft.Exchange.AppointmentPropertyPath.AllPropertyPaths, filter, New Independentsoft.Exchange.IndexedPageView(i, Independentsoft.Exchange.IndexBasePoint.Beginning, 100))
                 Dim iDeleted As Integer = 0
                 For i2 As Integer = 0 To TemplateItems.Items.Count - 1
                     If TypeOf TemplateItems.Items(i2) Is Independentsoft.Exchange.Contact Then
@@ -405,7 +405,7 @@ Partial Public Class clsWebService
         Try
             If myServiceService Is Nothing Then InitServiceMailbox()
             Dim mailbox As Independentsoft.Exchange.Mailbox = New Independentsoft.Exchange.Mailbox(cSettings.EWSMail)
-            Dim WorkingDefaultCalendarFolder As Independentsoft.Exchange.StandardFolderId = New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Contacts, mailbox)
+            Dim WorkingDefaultContactsFolder As Independentsoft.Exchange.StandardFolderId = New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Contacts, mailbox)
 
             ' The prefixed match on "_ci-oof-template_" ignores case.
             Dim filter As New Independentsoft.Exchange.Contains(Independentsoft.Exchange.ContactPropertyPath.Email1Address, "_ci-oof-template_", Independentsoft.Exchange.ContainmentMode.Prefixed, Independentsoft.Exchange.ContainmentComparison.IgnoreCase)
@@ -413,7 +413,7 @@ Partial Public Class clsWebService
             If DebugMode Then TraceUtils.WriteLine("ServiceAppointmentTemplatesDeleteAll")
             Dim i As Integer = 0
             Do
-                Dim TemplateItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(WorkingDefaultCalendarFolder, Independentsoft.Exchange.AppointmentPropertyPath.AllPropertyPaths, filter, New Independentsoft.Exchange.IndexedPageView(i, Independentsoft.Exchange.IndexBasePoint.Beginning, 100))
+                Dim TemplateItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(WorkingDefaultContactsFolder, Independentsoft.Exchange.AppointmentPropertyPath.AllPropertyPaths, filter, New Independentsoft.Exchange.IndexedPageView(i, Independentsoft.Exchange.IndexBasePoint.Beginning, 100))
                 Dim iDeleted As Integer = 0
                 For i2 As Integer = 0 To TemplateItems.Items.Count - 1
                     If TypeOf TemplateItems.Items(i2) Is Independentsoft.Exchange.Contact Then
@@ -455,14 +455,14 @@ Partial Public Class clsWebService
 
             If myServiceService Is Nothing Then InitServiceMailbox()
             Dim mailbox As Independentsoft.Exchange.Mailbox = New Independentsoft.Exchange.Mailbox(cSettings.EWSMail)
-            Dim WorkingDefaultCalendarFolder As Independentsoft.Exchange.StandardFolderId = New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Contacts, mailbox)
+            Dim WorkingDefaultContactsFolder As Independentsoft.Exchange.StandardFolderId = New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Contacts, mailbox)
             Dim filter As New Independentsoft.Exchange.Contains(Independentsoft.Exchange.ContactPropertyPath.Email1Address, "_ci-oof-template_", Independentsoft.Exchange.ContainmentMode.Prefixed, Independentsoft.Exchange.ContainmentComparison.IgnoreCase)
 
             If DebugMode Then TraceUtils.WriteLine("ServiceAppointmentDeleteTemplates")
 
             Dim i As Integer = 0
             Do
-                Dim TemplateItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(WorkingDefaultCalendarFolder, Independentsoft.Exchange.AppointmentPropertyPath.AllPropertyPaths, filter, New Independentsoft.Exchange.IndexedPageView(i, Independentsoft.Exchange.IndexBasePoint.Beginning, 100))
+                Dim TemplateItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(WorkingDefaultContactsFolder, Independentsoft.Exchange.AppointmentPropertyPath.AllPropertyPaths, filter, New Independentsoft.Exchange.IndexedPageView(i, Independentsoft.Exchange.IndexBasePoint.Beginning, 100))
                 For i2 As Integer = 0 To TemplateItems.Items.Count - 1
                     If TypeOf TemplateItems.Items(i2) Is Independentsoft.Exchange.Contact Then
 
@@ -528,7 +528,7 @@ Partial Public Class clsWebService
             If myServiceService Is Nothing Then InitServiceMailbox()
 
             Dim mailbox As Independentsoft.Exchange.Mailbox = New Independentsoft.Exchange.Mailbox(cSettings.EWSMail)
-            Dim defaultCalendarFolder As Independentsoft.Exchange.StandardFolderId = New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Contacts, mailbox)
+            Dim defaultContactsFolder As Independentsoft.Exchange.StandardFolderId = New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Contacts, mailbox)
 
             ' A single entry holds all groups. This key differs from the template prefix, so
             ' template deletes never remove it.
@@ -540,15 +540,15 @@ Partial Public Class clsWebService
 
             Dim i As Integer = 0
             Do
-                Dim defaultCalendarItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(defaultCalendarFolder, Independentsoft.Exchange.AppointmentPropertyPath.AllPropertyPaths, whereSummaryIsEqualToTestInOOF, New Independentsoft.Exchange.IndexedPageView(i, Independentsoft.Exchange.IndexBasePoint.Beginning, 100))
-                For i2 As Integer = 0 To defaultCalendarItems.Items.Count - 1
-                    If TypeOf defaultCalendarItems.Items(i2) Is Independentsoft.Exchange.Contact Then
+                Dim defaultContactsItems As Independentsoft.Exchange.FindItemResponse = myServiceService.FindItem(defaultContactsFolder, Independentsoft.Exchange.AppointmentPropertyPath.AllPropertyPaths, whereSummaryIsEqualToTestInOOF, New Independentsoft.Exchange.IndexedPageView(i, Independentsoft.Exchange.IndexBasePoint.Beginning, 100))
+                For i2 As Integer = 0 To defaultContactsItems.Items.Count - 1
+                    If TypeOf defaultContactsItems.Items(i2) Is Independentsoft.Exchange.Contact Then
                     End If
                 Next
 
-                If defaultCalendarItems.IndexedPagingOffset < CType(defaultCalendarItems.TotalItemsInView, Integer) Then
-                    i = defaultCalendarItems.IndexedPagingOffset
-                    RaiseEvent BgwInfo(defaultCalendarItems.IndexedPagingOffset, defaultCalendarItems.TotalItemsInView)
+                If defaultContactsItems.IndexedPagingOffset < CType(defaultContactsItems.TotalItemsInView, Integer) Then
+                    i = defaultContactsItems.IndexedPagingOffset
+                    RaiseEvent BgwInfo(defaultContactsItems.IndexedPagingOffset, defaultContactsItems.TotalItemsInView)
                 Else
                     Exit Do
                 End If
@@ -581,7 +581,7 @@ Partial Public Class clsWebService
             ServiceSettings.Body.Type = Independentsoft.Exchange.BodyType.HTML
 
 
-            Dim NewItemId As Independentsoft.Exchange.ItemId = myServiceService.CreateItem(ServiceSettings, defaultCalendarFolder)
+            Dim NewItemId As Independentsoft.Exchange.ItemId = myServiceService.CreateItem(ServiceSettings, defaultContactsFolder)
 
             Return True
 

@@ -14,10 +14,10 @@ Partial Public Class clsWebService
         If myServiceService Is Nothing Then
             InitServiceMailbox()
         End If
-        Dim impersonatedCaleendarId As Exchange.StandardFolderId
+        Dim impersonatedContactsId As Exchange.StandardFolderId
         Dim impersonatedMailbox As Exchange.Mailbox
         impersonatedMailbox = New Exchange.Mailbox(cSettings.EWSMail)
-        impersonatedCaleendarId = New Exchange.StandardFolderId(Exchange.StandardFolder.Contacts, impersonatedMailbox)
+        impersonatedContactsId = New Exchange.StandardFolderId(Exchange.StandardFolder.Contacts, impersonatedMailbox)
         Dim aList As New List(Of String)
         Dim aUserMail As String
 
@@ -32,7 +32,7 @@ Partial Public Class clsWebService
             Dim aFindItemResponse As Exchange.FindItemResponse
             ' The search runs on the Contacts folder of the EWSMail mailbox, where the list is
             ' stored. It matches the fixed address exactly on Email1Address.
-            aFindItemResponse = myServiceService.FindItem(impersonatedCaleendarId, Exchange.ContactPropertyPath.AllPropertyPaths, isEqualTo)
+            aFindItemResponse = myServiceService.FindItem(impersonatedContactsId, Exchange.ContactPropertyPath.AllPropertyPaths, isEqualTo)
 
             For i As Integer = 0 To aFindItemResponse.Items.Count - 1
                 If TypeOf aFindItemResponse.Items.Item(i) Is Exchange.Contact Then
@@ -66,7 +66,7 @@ Partial Public Class clsWebService
             If myServiceService Is Nothing Then
                 InitServiceMailbox()
             End If
-            Dim impersonatedCaleendarId As Exchange.StandardFolderId
+            Dim impersonatedContactsId As Exchange.StandardFolderId
             Dim impersonatedMailbox As Exchange.Mailbox
             Dim aUserMail As String
 
@@ -74,7 +74,7 @@ Partial Public Class clsWebService
 
 
             impersonatedMailbox = New Exchange.Mailbox(cSettings.EWSMail)
-            impersonatedCaleendarId = New Exchange.StandardFolderId(Exchange.StandardFolder.Contacts, impersonatedMailbox)
+            impersonatedContactsId = New Exchange.StandardFolderId(Exchange.StandardFolder.Contacts, impersonatedMailbox)
 
             ' First create the Restriction Folder 
             Dim isEqualTo As Exchange.IsEqualTo
@@ -89,7 +89,7 @@ Partial Public Class clsWebService
             While True
                 ' Create an Indexed Page View to read   
                 aPageView = New Exchange.IndexedPageView(aOffset, Exchange.IndexBasePoint.Beginning, 100)
-                aFindItemResponse = myServiceService.FindItem(impersonatedCaleendarId, Exchange.AppointmentPropertyPath.AllPropertyPaths, isEqualTo, aPageView)
+                aFindItemResponse = myServiceService.FindItem(impersonatedContactsId, Exchange.AppointmentPropertyPath.AllPropertyPaths, isEqualTo, aPageView)
 
                 aDeleted = 0
                 For i As Integer = 0 To aFindItemResponse.Items.Count - 1
@@ -213,11 +213,11 @@ Partial Public Class clsWebService
     ''' </summary>
     Private Function Service_Appointment_GetConflicts_Inner(ByVal xApp As DB.UserPropertiesInfo) As List(Of DB.UserPropertiesInfo)
         Dim aReturn As New List(Of DB.UserPropertiesInfo)
-        Dim impersonatedCaleendarId As Exchange.StandardFolderId
+        Dim impersonatedCalendarId As Exchange.StandardFolderId
         Dim impersonatedMailbox As Exchange.Mailbox
 
         impersonatedMailbox = New Exchange.Mailbox(cSettings.EWSMail)
-        impersonatedCaleendarId = New Exchange.StandardFolderId(Exchange.StandardFolder.Calendar, impersonatedMailbox)
+        impersonatedCalendarId = New Exchange.StandardFolderId(Exchange.StandardFolder.Calendar, impersonatedMailbox)
 
         Try
 
@@ -242,7 +242,7 @@ Partial Public Class clsWebService
             aAnd1 = New Exchange.And(aLessThanOrEqualTo1, aGreaterThanOrEqualTo1, aContains1)
 
             Dim aFindItemResponse As Exchange.FindItemResponse
-            aFindItemResponse = myServiceService.FindItem(impersonatedCaleendarId, Exchange.AppointmentPropertyPath.AllPropertyPaths, aAnd1)
+            aFindItemResponse = myServiceService.FindItem(impersonatedCalendarId, Exchange.AppointmentPropertyPath.AllPropertyPaths, aAnd1)
 
             For i As Integer = 0 To aFindItemResponse.Items.Count - 1
                 If TypeOf aFindItemResponse.Items.Item(i) Is Exchange.Appointment Then
@@ -280,11 +280,11 @@ Partial Public Class clsWebService
     ''' </summary>
     Private Function Service_Appointment_GetConflicts_Outer(ByVal xApp As DB.UserPropertiesInfo) As List(Of DB.UserPropertiesInfo)
         Dim aReturn As New List(Of DB.UserPropertiesInfo)
-        Dim impersonatedCaleendarId As Exchange.StandardFolderId
+        Dim impersonatedCalendarId As Exchange.StandardFolderId
         Dim impersonatedMailbox As Exchange.Mailbox
 
         impersonatedMailbox = New Exchange.Mailbox(cSettings.EWSMail)
-        impersonatedCaleendarId = New Exchange.StandardFolderId(Exchange.StandardFolder.Calendar, impersonatedMailbox)
+        impersonatedCalendarId = New Exchange.StandardFolderId(Exchange.StandardFolder.Calendar, impersonatedMailbox)
 
         Try
 
@@ -306,7 +306,7 @@ Partial Public Class clsWebService
             aAnd1 = New Exchange.And(aLessThanOrEqualTo1, aGreaterThanOrEqualTo1, aContains1)
 
             Dim aFindItemResponse As Exchange.FindItemResponse
-            aFindItemResponse = myServiceService.FindItem(impersonatedCaleendarId, Exchange.AppointmentPropertyPath.AllPropertyPaths, aAnd1)
+            aFindItemResponse = myServiceService.FindItem(impersonatedCalendarId, Exchange.AppointmentPropertyPath.AllPropertyPaths, aAnd1)
 
             For i As Integer = 0 To aFindItemResponse.Items.Count - 1
                 If TypeOf aFindItemResponse.Items.Item(i) Is Exchange.Appointment Then
@@ -341,11 +341,11 @@ Partial Public Class clsWebService
     ''' </summary>
     Private Function Service_Appointment_GetConflicts_Left(ByVal xApp As DB.UserPropertiesInfo) As List(Of DB.UserPropertiesInfo)
         Dim aReturn As New List(Of DB.UserPropertiesInfo)
-        Dim impersonatedCaleendarId As Exchange.StandardFolderId
+        Dim impersonatedCalendarId As Exchange.StandardFolderId
         Dim impersonatedMailbox As Exchange.Mailbox
 
         impersonatedMailbox = New Exchange.Mailbox(cSettings.EWSMail)
-        impersonatedCaleendarId = New Exchange.StandardFolderId(Exchange.StandardFolder.Calendar, impersonatedMailbox)
+        impersonatedCalendarId = New Exchange.StandardFolderId(Exchange.StandardFolder.Calendar, impersonatedMailbox)
 
         Try
 
@@ -367,7 +367,7 @@ Partial Public Class clsWebService
             aAnd1 = New Exchange.And(aLessThanOrEqualTo1, aGreaterThanOrEqualTo1, aContains1)
 
             Dim aFindItemResponse As Exchange.FindItemResponse
-            aFindItemResponse = myServiceService.FindItem(impersonatedCaleendarId, Exchange.AppointmentPropertyPath.AllPropertyPaths, aAnd1)
+            aFindItemResponse = myServiceService.FindItem(impersonatedCalendarId, Exchange.AppointmentPropertyPath.AllPropertyPaths, aAnd1)
 
             For i As Integer = 0 To aFindItemResponse.Items.Count - 1
                 If TypeOf aFindItemResponse.Items.Item(i) Is Exchange.Appointment Then
@@ -403,11 +403,11 @@ Partial Public Class clsWebService
     ''' </summary>
     Private Function Service_Appointment_GetConflicts_Right(ByVal xApp As DB.UserPropertiesInfo) As List(Of DB.UserPropertiesInfo)
         Dim aReturn As New List(Of DB.UserPropertiesInfo)
-        Dim impersonatedCaleendarId As Exchange.StandardFolderId
+        Dim impersonatedCalendarId As Exchange.StandardFolderId
         Dim impersonatedMailbox As Exchange.Mailbox
 
         impersonatedMailbox = New Exchange.Mailbox(cSettings.EWSMail)
-        impersonatedCaleendarId = New Exchange.StandardFolderId(Exchange.StandardFolder.Calendar, impersonatedMailbox)
+        impersonatedCalendarId = New Exchange.StandardFolderId(Exchange.StandardFolder.Calendar, impersonatedMailbox)
 
         Try
 
@@ -429,7 +429,7 @@ Partial Public Class clsWebService
             aAnd1 = New Exchange.And(aLessThanOrEqualTo1, aGreaterThanOrEqualTo1, aContains1)
 
             Dim aFindItemResponse As Exchange.FindItemResponse
-            aFindItemResponse = myServiceService.FindItem(impersonatedCaleendarId, Exchange.AppointmentPropertyPath.AllPropertyPaths, aAnd1)
+            aFindItemResponse = myServiceService.FindItem(impersonatedCalendarId, Exchange.AppointmentPropertyPath.AllPropertyPaths, aAnd1)
 
             For i As Integer = 0 To aFindItemResponse.Items.Count - 1
                 If TypeOf aFindItemResponse.Items.Item(i) Is Exchange.Appointment Then
