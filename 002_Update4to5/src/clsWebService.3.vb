@@ -92,7 +92,7 @@ Partial Public Class clsWebService
                         iDeleted += 1
                     End If
                 Next
-                If defaultContactsItems.IndexedPagingOffset < CType(defaultContactsItems.TotalItemsInView, Integer) Then
+                If defaultContactsItems.IndexedPagingOffset < defaultContactsItems.TotalItemsInView Then
                     i = defaultContactsItems.IndexedPagingOffset - iDeleted
                     RaiseEvent BgwInfo(defaultContactsItems.IndexedPagingOffset, defaultContactsItems.TotalItemsInView)
                 Else
@@ -255,7 +255,7 @@ Partial Public Class clsWebService
                     End If
                 Next
 
-                If defaultContactsItems.IndexedPagingOffset < CType(defaultContactsItems.TotalItemsInView, Integer) Then
+                If defaultContactsItems.IndexedPagingOffset < defaultContactsItems.TotalItemsInView Then
                     i = defaultContactsItems.IndexedPagingOffset
                     RaiseEvent BgwInfo(defaultContactsItems.IndexedPagingOffset, defaultContactsItems.TotalItemsInView)
                 Else
@@ -373,7 +373,7 @@ Partial Public Class clsWebService
                     End If
                 Next
 
-                If TemplateItems.IndexedPagingOffset < CType(TemplateItems.TotalItemsInView, Integer) Then
+                If TemplateItems.IndexedPagingOffset < TemplateItems.TotalItemsInView Then
                     i = TemplateItems.IndexedPagingOffset - iDeleted
                     RaiseEvent BgwInfo(TemplateItems.IndexedPagingOffset, TemplateItems.TotalItemsInView)
                 Else
@@ -425,7 +425,7 @@ Partial Public Class clsWebService
                 ' Paging uses 100 items per view. Matches found are deleted, so the next offset is
                 ' reduced by the number removed: with 250 matches every view starts at 0, BgwInfo
                 ' reports (100, 250) and then (100, 150), and the loop ends with the last 50.
-                If TemplateItems.IndexedPagingOffset < CType(TemplateItems.TotalItemsInView, Integer) Then
+                If TemplateItems.IndexedPagingOffset < TemplateItems.TotalItemsInView Then
                     i = TemplateItems.IndexedPagingOffset - iDeleted
                     RaiseEvent BgwInfo(TemplateItems.IndexedPagingOffset, TemplateItems.TotalItemsInView)
                 Else
@@ -477,7 +477,7 @@ Partial Public Class clsWebService
                     End If
                 Next
 
-                If TemplateItems.IndexedPagingOffset < CType(TemplateItems.TotalItemsInView, Integer) Then
+                If TemplateItems.IndexedPagingOffset < TemplateItems.TotalItemsInView Then
                     i = TemplateItems.IndexedPagingOffset
                     RaiseEvent BgwInfo(TemplateItems.IndexedPagingOffset, TemplateItems.TotalItemsInView)
                 Else
@@ -546,7 +546,7 @@ Partial Public Class clsWebService
                     End If
                 Next
 
-                If defaultContactsItems.IndexedPagingOffset < CType(defaultContactsItems.TotalItemsInView, Integer) Then
+                If defaultContactsItems.IndexedPagingOffset < defaultContactsItems.TotalItemsInView Then
                     i = defaultContactsItems.IndexedPagingOffset
                     RaiseEvent BgwInfo(defaultContactsItems.IndexedPagingOffset, defaultContactsItems.TotalItemsInView)
                 Else

@@ -47,10 +47,10 @@ Partial Public Class clsWebService
                     Console.WriteLine("Email1Address = " + myContact.Email1Address)
                     Console.WriteLine("----------------------------------------------------------------")
                     ' ---------------- MOSS ------------------------------------------------------
-                    myUser = xmlService_XmlToUser(CType(myContact, Independentsoft.Exchange.Item).BodyPlainText)
+                    myUser = xmlService_XmlToUser(myContact.BodyPlainText)
                     ' The item id is not part of the serialized XML, so it is attached after
                     ' parsing to tie the User back to its contact.
-                    myUser.ExchangeID = CType(myContact, Independentsoft.Exchange.Item).ItemId.Id
+                    myUser.ExchangeID = myContact.ItemId.Id
 
                 End If
             Next
