@@ -736,10 +736,6 @@ Public Class UserResource
     End Sub
 
     Public Sub ResetOoFRules()
-        Dim tempFile As String
-        tempFile = Path.GetTempFileName
-        File.Delete(tempFile)
-
         'MYNEW
         Dim poTimeConstraint As New Dictionary(Of String, String)
         poTimeConstraint.Add("loadMessage", "")

@@ -132,10 +132,8 @@ Partial Public Class clsWebService
 
             If sessionCreated Then
                 If WorkModeEWSOnly Then
-                    ' Runs before the version mapping; CurrentServer keeps the user session's URL.
-                    Dim sUserServer As String = Me.CurrentServer
+                    ' Runs before the version mapping. CurrentServer stays the user session's URL.
                     InitServiceMailbox()  'needed to connect to service for required rights on public folder
-                    Me.CurrentServer = sUserServer
                 End If
 
                 Try
@@ -222,7 +220,6 @@ Partial Public Class clsWebService
         End If
         If myServiceService Is Nothing Then   'serviceService is nothing if not InitSession() or InitServiceMailbox has not been called 
             'we should also set myServiceMailbox
-            Me.CurrentServer = sURL
             If DebugMode Then TraceUtils.WriteLine("InitServiceMailbox NWCRED URL Exchange: " & sURL)
             myServiceService = New Independentsoft.Exchange.Service(sURL, credential)
             Dim resFolderR As New IsEqualTo(FolderPropertyPath.FolderClass, FolderClass.MailFolder)

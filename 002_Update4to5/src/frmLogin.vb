@@ -4,8 +4,6 @@ Imports System.Runtime.InteropServices
 
 Public Class frmLogin
 
-    Private blnUserNamePreset As Boolean
-
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
         Cursor.Current = Cursors.WaitCursor
         ' The name match ignores case, so any spelling of "Admin" takes the stored-password path
@@ -70,7 +68,6 @@ Public Class frmLogin
 
         ' If this runs before the form loads, the English branch of SetLanguage keeps this name.
         txtUserName.Text = Environment.UserName
-        blnUserNamePreset = True
     End Function
 
     Private Sub frmLogin_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -86,7 +83,7 @@ Public Class frmLogin
             Me.Label1.Text = "User"
             Me.Label2.Text = "Password"
             Me.lblAuthenticated.Text = "False"
-            If Not blnUserNamePreset Then Me.txtUserName.Text = "Admin"
+            If txtUserName.Text = String.Empty Then Me.txtUserName.Text = "Admin"
         Else
             Me.Text = "Anmelden --- CI-OoF Update 4 -> 5"
             Me.cmdCancel.Text = "Abbrechen"

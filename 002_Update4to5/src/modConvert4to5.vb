@@ -343,23 +343,23 @@ Module modConvert4to5
         ' MailMessage throws on an empty or malformed sender or recipient. That, and any failure
         ' in Send, propagates to the caller.
         Using message = New MailMessage(oFrom, oSendTo)
-        message.Subject = oSubject
-        message.IsBodyHtml = False
-        message.Body = oBody
+            message.Subject = oSubject
+            message.IsBodyHtml = False
+            message.Body = oBody
 
-        ' No port is set, so the SmtpClient default or the application's mail configuration
-        ' applies.
-        Using smtp = New SmtpClient(oServer)
-        smtp.Host = oServer
-        smtp.UseDefaultCredentials = False
+            ' No port is set, so the SmtpClient default or the application's mail configuration
+            ' applies.
+            Using smtp = New SmtpClient(oServer)
+                smtp.Host = oServer
+                smtp.UseDefaultCredentials = False
 
-        Dim basicAuthenticationInfo = New NetworkCredential(oUser, oPassword)
+                Dim basicAuthenticationInfo = New NetworkCredential(oUser, oPassword)
 
-        ' Credentials are assigned after UseDefaultCredentials is switched off, because changing
-        ' that flag replaces the Credentials property.
-        smtp.Credentials = basicAuthenticationInfo
-        smtp.Send(message)
-        End Using
+                ' Credentials are assigned after UseDefaultCredentials is switched off, because changing
+                ' that flag replaces the Credentials property.
+                smtp.Credentials = basicAuthenticationInfo
+                smtp.Send(message)
+            End Using
         End Using
 
 
