@@ -122,6 +122,13 @@ Public Class DirectoryTests
         Assert.Equal(mailboxes, Logins(myADcontroller.GetAllUsers()))
         Assert.Equal(mailboxes, Logins(myADcontroller.GetAllExchangeServerUsers()))
         Assert.Equal({"aberg", "elang"}, Logins(myADcontroller.GetAllNewUsers(#2/1/2024#)))
+        ' /defg: pairs of name and filter; the users of every pair's filter are listed.
+        MyDefinedGroups = "Anna;(sAMAccountName=aberg);Eva;(sAMAccountName=elang)"
+        Try
+            Assert.Equal({"aberg", "elang"}, Logins(myADcontroller.GetAllExchangeServerUsers()))
+        Finally
+            MyDefinedGroups = String.Empty
+        End Try
     End Sub
 
     <Fact>

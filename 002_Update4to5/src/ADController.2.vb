@@ -210,13 +210,16 @@ Public Class ADController
             TraceUtils.WriteLine(String.Format("{0} Start Find Domain Controller", DateTime.Now))
             Dim DomControl As System.DirectoryServices.ActiveDirectory.DomainController
             If Not String.IsNullOrEmpty(SiteName) Then
-                DomControl = domain.FindDomainController(SiteName, System.DirectoryServices.ActiveDirectory.LocatorOptions.WriteableRequired)
-                If Not DomControl Is Nothing Then
-                    DomainController = DomControl.Name
-                End If
+                Try
+                    DomControl = domain.FindDomainController(SiteName, System.DirectoryServices.ActiveDirectory.LocatorOptions.WriteableRequired)
+                    If Not DomControl Is Nothing Then
+                        DomainController = DomControl.Name
+                    End If
+                Catch ex As Exception
+                End Try
             End If
             ' The second search drops the site, so a writable controller in another site is
-            ' accepted.
+            ' accepted, also when the site search throws.
             If String.IsNullOrEmpty(DomainController) Then
                 DomControl = domain.FindDomainController(System.DirectoryServices.ActiveDirectory.LocatorOptions.WriteableRequired)
                 If Not DomControl Is Nothing Then
@@ -1335,9 +1338,11 @@ Public Class ADController
                 Dim groups() As String = MyDefinedGroups.Split(";"c)
                 Dim i As Integer = 0
 
+                myDirectorySearcher.Filter = "(|"
                 For i = 0 To groups.GetUpperBound(0) - 1 Step 2
-                    myDirectorySearcher.Filter = groups(1)
+                    myDirectorySearcher.Filter &= groups(i + 1)
                 Next
+                myDirectorySearcher.Filter &= ")"
             Else
                 Dim strLine As String
                 Dim filter As String = String.Empty

@@ -196,12 +196,15 @@ Public Class ADController
             TraceUtils.WriteLine(String.Format("{0} Start Find Domain Controller", Date.Now))
             Dim domctrl As DomainController
             ' The site search runs only when the site is known. The search below runs only when it
-            ' gives no name.
+            ' gives no name, also when the site has no writeable controller and the search throws.
             If Not String.IsNullOrEmpty(siteName) Then
-                domctrl = objDomain.FindDomainController(siteName, LocatorOptions.WriteableRequired)
-                If Not domctrl Is Nothing Then
-                    dcName = domctrl.Name
-                End If
+                Try
+                    domctrl = objDomain.FindDomainController(siteName, LocatorOptions.WriteableRequired)
+                    If Not domctrl Is Nothing Then
+                        dcName = domctrl.Name
+                    End If
+                Catch ex As Exception
+                End Try
             End If
 
             If String.IsNullOrEmpty(dcName) Then
@@ -1470,10 +1473,12 @@ Public Class ADController
             If Not String.IsNullOrEmpty(MyDefinedGroups) Then
                 Dim ar() As String = MyDefinedGroups.Split(";")
                 Dim i As Integer = 0
+                ' Name and filter pairs: the search takes the users of any pair's filter.
+                searcher.Filter = "(|"
                 For i = 0 To ar.GetUpperBound(0) - 1 Step 2
-                    searcher.Filter = ar(1)
-                    i += 1
+                    searcher.Filter &= ar(i + 1)
                 Next
+                searcher.Filter &= ")"
             Else
                 Dim DepartmentQuery As String = String.Empty
                 Dim homeMDBQuery As String = String.Empty

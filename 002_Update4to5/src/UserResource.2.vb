@@ -818,8 +818,7 @@ Partial Public Class UserResource
         End If
 
 
-        ' Creation errors are swallowed and logged only in debug mode, so the caller cannot tell
-        ' whether the appointment exists.
+        ' Creation errors are logged in debug mode and passed on to the caller.
         Try
             Dim tmp_itm As Independentsoft.Exchange.ItemId
             tmp_itm = cWS.ewsService.CreateItem(appointment, folderId)
@@ -830,6 +829,7 @@ Partial Public Class UserResource
             If DebugMode = True Then
                 TraceUtils.WriteLine("DateToLocalFolder2010 ex1: " & ex.ToString)
             End If
+            Throw
         End Try
 
         If DebugMode = True Then

@@ -745,7 +745,7 @@ Public Class UserResource
     ''' <summary>
     ''' An empty RessourceMailbox selects the calendar of cWS.ewsMailbox. Otherwise the calendar of
     ''' the cSettings.PublicFolder mailbox is used; the argument is only tested for emptiness. bOdy
-    ''' is only traced. CreateItem errors are traced in DebugMode and not thrown.
+    ''' is only traced. CreateItem errors are traced in DebugMode and thrown.
     ''' </summary>
     Public Sub DateToLocalFolder2010(ByVal RessourceMailbox As String, ByVal databaseID As String, ByVal sTartdate As Date, ByVal eNddate As Date, ByVal sUbject As String, ByVal bOdy As String, ByVal OutOfOffice As Boolean)
         If DebugMode Then TraceUtils.WriteLine("DateToLocalFolder2010: START")
@@ -827,6 +827,7 @@ Public Class UserResource
             If DebugMode Then TraceUtils.WriteLine("Itemid: " & addressItem.Id)
         Catch ex As Exception
             If DebugMode Then TraceUtils.WriteLine("DateToLocalFolder2010 ex1: " & ex.ToString)
+            Throw
         End Try
         If DebugMode Then TraceUtils.WriteLine("DateToLocalFolder2010: 12")
     End Sub
