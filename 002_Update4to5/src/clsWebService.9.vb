@@ -192,9 +192,7 @@ Partial Public Class clsWebService
             ' The service mailbox is only prepared in EWS-only mode, and this happens before the
             ' version mapping below is applied to the user session.
             If WorkModeEWSOnly Then
-                Dim sUserServer As String = Me.CurrentServer
                 InitServiceMailbox()
-                Me.CurrentServer = sUserServer
             End If
 
             Try
@@ -284,9 +282,6 @@ CheckMailbox:
         ' even if the settings change in between.
         If Me.myServiceService Is Nothing Then
 
-            ' This overwrites CurrentServer with the service-mailbox URL. InitSession2010's reuse
-            ' check compares against this same property.
-            Me.CurrentServer = sGetExchangeUrl
             If DebugMode Then TraceUtils.WriteLine("InitServiceMailbox NWCRED URL Exchange: " & sGetExchangeUrl)
 
             Me.myServiceService = New Service(sGetExchangeUrl, DirectCast(cred, System.Net.ICredentials))
